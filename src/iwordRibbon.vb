@@ -513,7 +513,7 @@ Public Class iwordRibbon
 
     '1.格式1
     Public Sub OneSuper(control As Office.IRibbonControl)
-        样式Normal导入()
+        创建全部样式过程()
         超极全文格式匹配()
 
 
@@ -545,7 +545,7 @@ Public Class iwordRibbon
 
     '7.载入内置模板
     Public Sub templeinput(control As Office.IRibbonControl)
-        样式Normal导入()
+        创建全部样式过程()
     End Sub
     ' 8.模板新建
     Public Sub templeNew(control As Office.IRibbonControl)

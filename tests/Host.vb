@@ -1,0 +1,93 @@
+' Test helpers: the add-in loaded once through the host's own loading code, documents opened in the
+' stand-in Word, and a watcher that answers the dialogs the code shows.
+Imports System.Reflection
+Imports Word = Microsoft.Office.Interop.Word
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Module Host
+    Private _n As Integer
+
+    Public Function Load() As Word.Application
+        WordHost.AddInHost.LoadDefault()
+        Return WordHost.AddInHost.App
+    End Function
+
+    ''' <summary>Writes the paragraphs into a document file, opens it and loads the add-in.</summary>
+    Public Function OpenDoc(body As String, Optional name As String = "测试.docx") As Word.Document
+        _n += 1
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "ezformat-test-" & _n & ".xml")
+        File.WriteAllText(path, "<document name=""" & name & """ path="""">" & body & "</document>")
+        Dim doc As Word.Document = WordHost.AddInHost.Open(path)
+        Load()
+        Return doc
+    End Function
+
+    Public Sub SelectText(spec As String)
+        WordHost.AddInHost.SelectText(spec)
+    End Sub
+
+    ''' <summary>Clicks the control while a watcher answers its dialogs; returns what they showed.</summary>
+    Public Function Click(id As String, Optional input As String = Nothing, Optional file As String = Nothing) As List(Of String)
+        Using w As New DialogWatcher With {.Input = input, .File = file}
+            WordHost.AddInHost.Click(id)
+            Return w.Seen
+        End Using
+    End Function
+
+    Public Function Text(Optional doc As Word.Document = Nothing) As String
+        Return If(doc, WordHost.AddInHost.App.ActiveDocument).Content.Text
+    End Function
+End Module
+
+''' <summary>
+''' Answers every form that opens while it lives: records "title: text", fills an InputBox's text box,
+''' picks a file in a file dialog, then closes the form with OK.
+''' </summary>
+Public Class DialogWatcher
+    Implements IDisposable
+    Public ReadOnly Seen As New List(Of String)
+    Public Property Input As String
+    Public Property File As String
+    Private ReadOnly _timer As New Timer With {.Interval = 50}
+    Private ReadOnly _done As New HashSet(Of Form)
+
+    Public Sub New()
+        AddHandler _timer.Tick, AddressOf Tick
+        _timer.Start()
+    End Sub
+
+    Private Shared Function Controls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(Controls(x)))
+    End Function
+
+    Private Shared Function Message(f As Form) As String
+        Dim texts As New List(Of String)
+        Dim t As Type = f.GetType()
+        While t IsNot Nothing AndAlso t IsNot GetType(Form)
+            For Each fi As FieldInfo In t.GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
+                If fi.FieldType Is GetType(String) Then texts.Add(CStr(fi.GetValue(f)))
+            Next
+            t = t.BaseType
+        End While
+        texts.AddRange(Controls(f).OfType(Of Label)().Select(Function(l) l.Text))
+        Return String.Join(" ", texts.Where(Function(s) Not String.IsNullOrEmpty(s)))
+    End Function
+
+    Private Sub Tick(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If Not f.Visible OrElse _done.Contains(f) Then Continue For
+            _done.Add(f)
+            Seen.Add(f.Text & ": " & Message(f))
+            Dim box As TextBox = Controls(f).OfType(Of TextBox)().FirstOrDefault()
+            If box IsNot Nothing Then box.Text = If(File, If(Input, ""))
+            f.DialogResult = DialogResult.OK
+            f.Close()
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _timer.Stop()
+        _timer.Dispose()
+    End Sub
+End Class
