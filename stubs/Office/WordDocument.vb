@@ -324,7 +324,7 @@ Namespace Microsoft.Office.Interop.Word
                 If c = FieldBegin Then
                     Dim at As Integer = i
                     Dim sp = spans.FirstOrDefault(Function(x) x.Begin = at)
-                    i = sp.Sep + 1
+                    i = If(sp.Sep > at, sp.Sep + 1, at + 1)
                     Continue While
                 End If
                 If c <> FieldSep AndAlso c <> FieldEnd Then
@@ -450,11 +450,11 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         Public Sub InsertBefore(Text As String)
-            Doc.InsertText(_start, Text, Me)
+            Doc.InsertText(_start, If(Text, ""), Me)
         End Sub
 
         Public Sub InsertAfter(Text As String)
-            Doc.InsertText(_end, Text, Me)
+            Doc.InsertText(_end, If(Text, ""), Me)
         End Sub
 
         Public Function Delete() As Integer
@@ -839,7 +839,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Public ReadOnly Property Type As WdFieldType
             Get
-                Dim words As String() = Code.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                Dim words As String() = Code.Text.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
                 If words.Length = 0 Then Return WdFieldType.wdFieldEmpty
                 Select Case words(0).ToUpperInvariant()
                     Case "REF" : Return WdFieldType.wdFieldRef
@@ -852,7 +852,7 @@ Namespace Microsoft.Office.Interop.Word
 
         ''' <summary>REF shows its bookmark's text; SEQ counts the SEQ fields of its name up to itself.</summary>
         Public Function Update() As Boolean
-            Dim words As String() = Code.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim words As String() = Code.Text.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
             If words.Length < 2 Then Return True
             Dim shown As String
             Select Case Type
@@ -863,7 +863,7 @@ Namespace Microsoft.Office.Interop.Word
                     Dim mine As Integer = Doc.Chars.IndexOf(BeginItem)
                     shown = New Fields(Doc.Content).List.Where(Function(f) f.Type = WdFieldType.wdFieldSequence AndAlso
                         Doc.Chars.IndexOf(f.BeginItem) <= mine AndAlso
-                        String.Equals(f.Code.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)(1), words(1), StringComparison.OrdinalIgnoreCase)).Count().ToString()
+                        String.Equals(f.Code.Text.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)(1), words(1), StringComparison.OrdinalIgnoreCase)).Count().ToString()
                 Case Else
                     Return True
             End Select
@@ -929,6 +929,9 @@ Namespace Microsoft.Office.Interop.Word
             Dim p As Integer = Range.Start
             d.Delete(Range.Start, Range.End)
             Dim items As List(Of CharItem) = d.NewItems(Document.FieldBegin & code & Document.FieldSep & Document.FieldEnd, p)
+            For Each c As CharItem In items
+                c.Para = Nothing
+            Next
             d.Insert(p, items, Nothing)
             Dim f As New Field(d, items(0))
             f.Update()

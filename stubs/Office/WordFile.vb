@@ -274,7 +274,7 @@ Namespace Microsoft.Office.Interop.Word
                 Next
                 If i = m Then Exit While
                 Dim c As CharItem = d.Chars(i)
-                If c.Ch = Document.FieldBegin Then
+                If c.Ch = Document.FieldBegin AndAlso spans.Any(Function(x) x.Begin = i) Then
                     Dim at As Integer = i
                     Dim sp As FieldSpan = spans.FirstOrDefault(Function(x) x.Begin = at)
                     Dim fe As New XElement("field", New XAttribute("code", New String(d.Chars.GetRange(i + 1, sp.Sep - i - 1).Select(Function(x) x.Ch).ToArray())))

@@ -145,21 +145,21 @@ Namespace Microsoft.Office.Interop.Word
             _range = range
         End Sub
 
-        Private Shared Function Dflt(key As String) As Object
+        Private Shared Function DefaultOf(key As String) As Object
             Dim v As Object = Nothing
             If Defaults.TryGetValue(key, v) Then Return v
             Return 0
         End Function
 
         Friend Overrides Function GetV(key As String, dflt As Object) As Object
-            If _range Is Nothing Then Return MyBase.GetV(key, Dflt(key))
+            If _range Is Nothing Then Return MyBase.GetV(key, DefaultOf(key))
             Dim d As Document = _range.Doc
             Dim mark As CharItem = d.MarkOf(_range.Start)
             Dim v As Object = Nothing
             If mark.Para.Format.TryGetValue(key, v) Then Return v
             Dim st As Style = d.Styles.Find(mark.Para.Style)
             If st IsNot Nothing AndAlso st.ParagraphFormat.Values.TryGetValue(key, v) Then Return v
-            Return Dflt(key)
+            Return DefaultOf(key)
         End Function
 
         Friend Overrides Sub SetV(key As String, value As Object)
