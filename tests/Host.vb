@@ -9,6 +9,9 @@ Public Module Host
     Private _n As Integer
 
     Public Function Load() As Word.Application
+        ' The runner starts in the test assembly's folder; the add-in runs in the machine folder.
+        Dim machine As String = Environment.GetEnvironmentVariable("MACHINE")
+        If machine IsNot Nothing Then Directory.SetCurrentDirectory(machine)
         WordHost.AddInHost.LoadDefault()
         Return WordHost.AddInHost.App
     End Function
@@ -28,8 +31,8 @@ Public Module Host
     End Sub
 
     ''' <summary>Clicks the control while a watcher answers its dialogs; returns what they showed.</summary>
-    Public Function Click(id As String, Optional input As String = Nothing, Optional file As String = Nothing) As List(Of String)
-        Using w As New DialogWatcher With {.Input = input, .File = file}
+    Public Function Click(id As String, Optional input As String = Nothing, Optional file As String = Nothing, Optional cancel As Boolean = False) As List(Of String)
+        Using w As New DialogWatcher With {.Input = input, .File = file, .Cancel = cancel}
             WordHost.AddInHost.Click(id)
             Return w.Seen
         End Using
@@ -41,16 +44,18 @@ Public Module Host
 End Module
 
 ''' <summary>
-''' Answers every form that opens while it lives: records "title: text", fills an InputBox's text box,
-''' picks a file in a file dialog, then closes the form with OK.
+''' Answers every form that opens while it lives: records "title: text", fills an InputBox's text box
+''' or picks a file in a file dialog, then closes the form with OK (or Cancel).
 ''' </summary>
 Public Class DialogWatcher
     Implements IDisposable
     Public ReadOnly Seen As New List(Of String)
     Public Property Input As String
     Public Property File As String
+    Public Property Cancel As Boolean
     Private ReadOnly _timer As New Timer With {.Interval = 50}
     Private ReadOnly _done As New HashSet(Of Form)
+    Private ReadOnly _first As New Dictionary(Of Form, DateTime)
 
     Public Sub New()
         AddHandler _timer.Tick, AddressOf Tick
@@ -77,11 +82,21 @@ Public Class DialogWatcher
     Private Sub Tick(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If Not f.Visible OrElse _done.Contains(f) Then Continue For
+            Dim fileName As ComboBox = Controls(f).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            ' A file dialog lists its folder on a worker thread; it is answered once that is done.
+            If Not _first.ContainsKey(f) Then _first(f) = DateTime.Now
+            If fileName IsNot Nothing AndAlso DateTime.Now - _first(f) < TimeSpan.FromSeconds(1) Then Continue For
             _done.Add(f)
             Seen.Add(f.Text & ": " & Message(f))
+            Dim open As Button = Controls(f).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Open")
+            If File IsNot Nothing AndAlso fileName IsNot Nothing AndAlso open IsNot Nothing AndAlso Not Cancel Then
+                fileName.Text = File
+                open.PerformClick()
+                Continue For
+            End If
             Dim box As TextBox = Controls(f).OfType(Of TextBox)().FirstOrDefault()
-            If box IsNot Nothing Then box.Text = If(File, If(Input, ""))
-            f.DialogResult = DialogResult.OK
+            If box IsNot Nothing Then box.Text = If(Input, "")
+            f.DialogResult = If(Cancel, DialogResult.Cancel, DialogResult.OK)
             f.Close()
         Next
     End Sub

@@ -41,7 +41,10 @@ Namespace Microsoft.Office.Interop.Word
         ' ------------------------------------------------------------------ load
 
         Public Function Load(path As String) As Document
-            Dim root As XElement = XDocument.Load(path, LoadOptions.PreserveWhitespace).Root
+            Dim root As XElement
+            Using reader As New StreamReader(path, Encoding.UTF8)
+                root = XDocument.Load(reader, LoadOptions.PreserveWhitespace).Root
+            End Using
             Dim d As New Document()
             d.Name = If(root.Attribute("name")?.Value, IO.Path.GetFileName(path))
             d.Path = If(root.Attribute("path")?.Value, "")
