@@ -4,6 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 bash scripts/install.sh
 dotnet build stubs/WordHost/WordHost.vbproj -nologo -v q -clp:ErrorsOnly >&2
+bash stubs/server/start.sh
 host="$PWD/stubs/WordHost/bin/Debug/net48/WordHost.exe"
 doc="$(realpath "$1")"; shift
 source scripts/machine.sh

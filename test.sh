@@ -4,6 +4,8 @@ set -euo pipefail
 cd "$(dirname "$0")"
 bash scripts/install.sh
 dotnet build tests/EZFormat.Tests.vbproj -nologo -v q -clp:ErrorsOnly
+bash stubs/server/start.sh
+export SERVER_LOG="$PWD/.server/access.log"
 packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
 tests="$PWD/tests/bin/Debug/net48/EZFormat.Tests.dll"
 export MACHINE="$PWD/.machine-test" FRESH=1
