@@ -49,5 +49,7 @@ CONF
 if [ -f "$run/nginx.pid" ] && kill -0 "$(cat "$run/nginx.pid")" 2>/dev/null; then
   nginx -c "$run/nginx.conf" -s reload
 else
+  # A stand-in started from another checkout holds the port: it gives way.
+  pkill -f "nginx -c .*/\.server/nginx\.conf" 2>/dev/null && sleep 1
   nginx -c "$run/nginx.conf"
 fi
