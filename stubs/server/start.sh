@@ -14,7 +14,7 @@ if ! command -v nginx >/dev/null; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq nginx-light >/dev/null
 fi
 if [ ! -f "$run/server.crt" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=EZFormat stand-in CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=EZFormat stand-in CA $(date +%s%N)" \
     -keyout "$run/ca.key" -out "$run/ca.crt" 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=ads.vendor.example" \
     -keyout "$run/server.key" -out "$run/server.csr" 2>/dev/null
