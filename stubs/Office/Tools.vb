@@ -56,7 +56,8 @@ Namespace Microsoft.Office.Tools
         Public MustOverride Function NeedsFill(owner As Object, memberName As String) As Boolean
     End Class
 
-    Public Class CustomTaskPaneCollection
+    ''' <summary>What the task-pane and smart-tag collections share: initialization and disposal.</summary>
+    Public MustInherit Class InitializedCollection
         Implements IDisposable
         Public Sub BeginInit()
         End Sub
@@ -66,14 +67,12 @@ Namespace Microsoft.Office.Tools
         End Sub
     End Class
 
+    Public Class CustomTaskPaneCollection
+        Inherits InitializedCollection
+    End Class
+
     Public Class SmartTagCollection
-        Implements IDisposable
-        Public Sub BeginInit()
-        End Sub
-        Public Sub EndInit()
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
+        Inherits InitializedCollection
     End Class
 
     Public MustInherit Class AddInBase

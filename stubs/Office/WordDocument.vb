@@ -1087,24 +1087,10 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class InlineShapes
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of InlineShape)
+        Inherits ItemList(Of InlineShape)
         Friend Sub New(list As List(Of InlineShape))
-            _list = list
+            MyBase.New(list)
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Integer) As InlineShape
-            Get
-                Return _list(Index - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A floating (not inline) picture.</summary>
@@ -1125,24 +1111,10 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Shapes
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of Shape)
+        Inherits ItemList(Of Shape)
         Friend Sub New(list As List(Of Shape))
-            _list = list
+            MyBase.New(list)
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Integer) As Shape
-            Get
-                Return _list(Index - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator()
-        End Function
     End Class
 
     Public Class Revision
@@ -1155,14 +1127,27 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Revisions
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of Revision)
+        Inherits ItemList(Of Revision)
         Friend Sub New(list As List(Of Revision))
+            MyBase.New(list)
+        End Sub
+    End Class
+
+    ''' <summary>A snapshot collection: Count, 1-based items, For Each.</summary>
+    Public Class ItemList(Of T)
+        Implements IEnumerable
+        Private ReadOnly _list As List(Of T)
+        Friend Sub New(list As List(Of T))
             _list = list
         End Sub
         Public ReadOnly Property Count As Integer
             Get
                 Return _list.Count
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(Index As Integer) As T
+            Get
+                Return _list(Index - 1)
             End Get
         End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -1264,23 +1249,9 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Tables
-        Implements IEnumerable
-        Private ReadOnly _list As List(Of Table)
+        Inherits ItemList(Of Table)
         Friend Sub New(list As List(Of Table))
-            _list = list
+            MyBase.New(list)
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _list.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Integer) As Table
-            Get
-                Return _list(Index - 1)
-            End Get
-        End Property
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list.GetEnumerator()
-        End Function
     End Class
 End Namespace
