@@ -31,8 +31,7 @@ Public Class AddInTests
         Assert.Empty(named.Except(callbacks))
         Assert.Empty(callbacks.Except(named))
         ' Every onAction control's id is its callback's name.
-        Assert.All(WordHost.AddInHost.Controls().Where(Function(b) b.Attribute("onAction").Value.StartsWith("OpenAd") = False),
-                   Sub(b) Assert.Equal(b.Attribute("onAction").Value, b.Attribute("id").Value))
+        Assert.All(WordHost.AddInHost.Controls(), Sub(b) Assert.Equal(b.Attribute("onAction").Value, b.Attribute("id").Value))
     End Sub
 
     <Fact>
@@ -41,7 +40,7 @@ Public Class AddInTests
         Dim text As String = WordHost.AddInHost.DescribeRibbon()
         Assert.Contains("OneSuper  一键排版  image 32x32", text)
         Assert.Contains("templeinput  导入样式  image 32x32", text)
-        Assert.Contains("AdButton1  ", text)
+        Assert.Contains("OpenAdLink  ", text)
     End Sub
 
     <Fact>
