@@ -40,7 +40,10 @@ Public Class AddInTests
         Dim text As String = WordHost.AddInHost.DescribeRibbon()
         Assert.Contains("OneSuper  一键排版  image 32x32", text)
         Assert.Contains("templeinput  导入样式  image 32x32", text)
-        Assert.Contains("OpenAdLink  ", text)
+        Dim control As New WordHost.HostControl("OpenAdLink")
+        Assert.Contains("[" & CStr(WordHost.AddInHost.CallBack("GetGroupAdLabel", control)) & "]", text)
+        Assert.Contains("OpenAdLink  " & CStr(WordHost.AddInHost.CallBack("GetAdLabel1", control)) & "  (" &
+                        CStr(WordHost.AddInHost.CallBack("GetScreentip1", control)) & " / ", text)
     End Sub
 
     <Fact>

@@ -844,7 +844,6 @@ Namespace Microsoft.Office.Interop.Word
                 Select Case words(0).ToUpperInvariant()
                     Case "REF" : Return WdFieldType.wdFieldRef
                     Case "SEQ" : Return WdFieldType.wdFieldSequence
-                    Case "ADDIN" : Return WdFieldType.wdFieldAddin
                     Case Else : Return WdFieldType.wdFieldEmpty
                 End Select
             End Get
@@ -922,7 +921,6 @@ Namespace Microsoft.Office.Interop.Word
             Select Case kind
                 Case WdFieldType.wdFieldRef : keyword = "REF "
                 Case WdFieldType.wdFieldSequence : keyword = "SEQ "
-                Case WdFieldType.wdFieldAddin : keyword = "ADDIN "
             End Select
             Dim code As String = " " & keyword & CStr(If(Text, "")) & If(PreserveFormatting IsNot Nothing AndAlso CBool(PreserveFormatting), " \* MERGEFORMAT", "") & " "
             Dim d As Document = Range.Doc

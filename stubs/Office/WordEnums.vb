@@ -15,7 +15,6 @@ Namespace Microsoft.Office.Interop.Word
         wdFieldEmpty = -1
         wdFieldRef = 3
         wdFieldSequence = 12
-        wdFieldAddin = 81
     End Enum
     Public Enum WdCollapseDirection
         wdCollapseEnd = 0
@@ -23,7 +22,6 @@ Namespace Microsoft.Office.Interop.Word
     End Enum
     Public Enum WdFindWrap
         wdFindStop = 0
-        wdFindContinue = 1
     End Enum
     Public Enum WdReplace
         wdReplaceNone = 0
@@ -47,7 +45,6 @@ Namespace Microsoft.Office.Interop.Word
         wdLineStyleSingle = 1
     End Enum
     Public Enum WdLineWidth
-        wdLineWidth025pt = 2
         wdLineWidth075pt = 6
         wdLineWidth150pt = 12
     End Enum
@@ -66,7 +63,6 @@ Namespace Microsoft.Office.Interop.Word
         wdInlineShapeOLEControlObject = 5
     End Enum
     Public Enum WdRevisionType
-        wdNoRevision = 0
         wdRevisionInsert = 1
         wdRevisionDelete = 2
     End Enum
@@ -81,7 +77,6 @@ Namespace Microsoft.Office.Interop.Word
         wdUpperCase = 1
     End Enum
     Public Enum WdViewType
-        wdNormalView = 1
         wdPrintView = 3
     End Enum
     Public Enum WdExportFormat
