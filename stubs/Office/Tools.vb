@@ -79,12 +79,10 @@ Namespace Microsoft.Office.Tools
         Implements Microsoft.VisualStudio.Tools.Applications.Runtime.IEntryPoint
 
         Private ReadOnly _serviceProvider As IServiceProvider
-        Public ReadOnly Property Factory As Object
         Public Event Startup As EventHandler
         Public Event Shutdown As EventHandler
 
         Protected Sub New(factory As Object, serviceProvider As IServiceProvider, primaryCookie As String, identifier As String)
-            Me.Factory = factory
             _serviceProvider = serviceProvider
         End Sub
 
@@ -136,9 +134,7 @@ Namespace Microsoft.Office.Tools.Ribbon
     End Class
 
     Public MustInherit Class RibbonCollectionBase
-        Protected ReadOnly Factory As RibbonFactory
         Protected Sub New(factory As RibbonFactory)
-            Me.Factory = factory
         End Sub
     End Class
 End Namespace

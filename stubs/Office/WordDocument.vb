@@ -486,7 +486,6 @@ Namespace Microsoft.Office.Interop.Word
             Doc.Delete(_start, _end)
             SetRange(s, s)
             Doc.Insert(s, Document.ClipboardItems.Select(Function(c) c.Clone()).ToList(), Me)
-            _start = s
         End Sub
 
         Public WriteOnly Property [Case] As WdCharacterCase

@@ -25,7 +25,7 @@ Namespace Microsoft.Office.Interop.Word
                 If prefix <> "" Then
                     If Not key.StartsWith(prefix) Then Continue For
                     key = key.Substring(prefix.Length)
-                ElseIf key.Contains("."c) AndAlso Not key.StartsWith("LineNumbering.") Then
+                ElseIf key.Contains("."c) Then
                     Continue For
                 End If
                 target(key) = ToValue(a.Value)

@@ -634,10 +634,10 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
         Public Property Active As Integer
             Get
-                Return CInt(_h.GetV("LineNumbering.Active", 0))
+                Return CInt(_h.GetV("LineNumberingActive", 0))
             End Get
             Set(value As Integer)
-                _h.SetV("LineNumbering.Active", value)
+                _h.SetV("LineNumberingActive", value)
             End Set
         End Property
     End Class

@@ -9,9 +9,8 @@ Imports Word = Microsoft.Office.Interop.Word
 
 Public Class HostRibbonUI
     Implements IRibbonUI
-    Public Property InvalidateCount As Integer
+    ''' <summary>Nothing is cached: the host asks the callbacks again each time it prints the ribbon.</summary>
     Public Sub Invalidate() Implements IRibbonUI.Invalidate
-        InvalidateCount += 1
     End Sub
 End Class
 
