@@ -14,15 +14,26 @@ Partial Module Module4_style
     End Sub
 
     ''' <summary>
-    ''' 段落中含有公式（IsMathTypeShape）时应用“公式”样式。
+    ''' 公式段落：含公式（IsMathTypeShape），公式之外只有空格、Tab，至多还有一个早先的括号编号，
+    ''' 如 (1)、(2-1)、（3.2）。句中嵌有公式的段落不算。
     ''' </summary>
-    Public Sub 样式公式(para As Word.Paragraph)
-        For Each shp As Word.InlineShape In para.Range.InlineShapes
+    Private Function IsEquationParagraph(para As Word.Paragraph) As Boolean
+        Dim doc As Word.Document = Globals.ThisAddIn.Application.ActiveDocument
+        Dim r As Word.Range = para.Range
+        For Each shp As Word.InlineShape In r.InlineShapes
             If IsMathTypeShape(shp) Then
-                ApplyStyleWithCheck(para, "公式")
-                Exit Sub
+                Dim rest As String = doc.Range(r.Start, shp.Range.Start).Text & doc.Range(shp.Range.End, r.End).Text
+                Return System.Text.RegularExpressions.Regex.IsMatch(rest.TrimEnd(vbCr(0)), "^[ \t]*([(（]\d+([.\-]\d+)*[)）])?[ \t]*$")
             End If
         Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' 公式段落（IsEquationParagraph）应用“公式”样式。
+    ''' </summary>
+    Public Sub 样式公式(para As Word.Paragraph)
+        If IsEquationParagraph(para) Then ApplyStyleWithCheck(para, "公式")
     End Sub
 
     ''' <summary>
@@ -55,7 +66,7 @@ Partial Module Module4_style
 
     ''' <summary>
     ''' 图名、表名（图/表/Fig/Table 开头并带编号的段落）应用题注样式，删去手写编号后改为“标签 + SEQ 域”；
-    ''' 含公式的段落交给 公式自动编号过程。
+    ''' 公式段落交给 公式自动编号过程。
     ''' </summary>
     Public Sub 图表公式编号()
         Dim doc As Word.Document = Globals.ThisAddIn.Application.ActiveDocument
@@ -81,12 +92,7 @@ Partial Module Module4_style
 
         Dim equations As New List(Of Word.Paragraph)
         For Each para As Word.Paragraph In doc.Paragraphs
-            For Each shp As Word.InlineShape In para.Range.InlineShapes
-                If IsMathTypeShape(shp) Then
-                    equations.Add(para)
-                    Exit For
-                End If
-            Next
+            If IsEquationParagraph(para) Then equations.Add(para)
         Next
         For Each para As Word.Paragraph In equations
             公式自动编号过程(para)

@@ -86,10 +86,10 @@ Public Module Module6_RefreshZotero
                             End If
                         End If
                         ' 继续向后查找
-                        scanRange.Start = scanRange.End + 1
-                        ' The search resumes past the match up to the selection end; passing that
-                        ' end stops the scan.
-                        If scanRange.Start > selRange.End Then Exit Do
+                        scanRange.Start = scanRange.End
+                        ' The search resumes at the match's end up to the selection end; reaching
+                        ' that end stops the scan.
+                        If scanRange.Start >= selRange.End Then Exit Do
                         scanRange.End = selRange.End
                     Else
                         Exit Do

@@ -574,7 +574,7 @@ Module Module9_zoteroCopyin
             ' The lazy group stops at the first "(yyyy)". Example: "Smith J, Lee K (2021). Title.
             ' Journal." gives authors "Smith J, Lee K", year "2021" and leaves "Title. Journal.".
             ' A line with no parenthesised four-digit year is rejected.
-            Dim pat As String = "^(.*?)\s*\((\d{4})\)\s*"
+            Dim pat As String = "^(.*?)\s*\((\d{4})\)\.?\s*"
             Dim m As Match = Regex.Match(line, pat, RegexOptions.IgnoreCase)
             Dim author_text As String = ""
             If m.Success Then

@@ -144,7 +144,7 @@ Public Class ExternalJobsTests
         Assert.Contains("TI  - Chapter one" & vbLf, ris)
         Assert.Contains("A2  - Green, B" & vbLf, ris)
         Assert.Contains("DA  - 2021-03-05", ris)
-        Assert.Contains("DO  - https://doi.org/10.1/abc", ris)
+        Assert.Contains("TI  - Title here" & vbLf & "T2  - Journal Name" & vbLf & "PY  - 2021" & vbLf & "DO  - https://doi.org/10.1/abc", ris)
     End Sub
 
     <Fact>
@@ -187,11 +187,9 @@ Public Class ExternalJobsTests
 
     <Fact>
     Public Sub ImagePane_ShowsThePictureFromTheImageHost()
-        Using form As New Form()
-            Dim pane As New EZFormat.ImagePane()
-            form.Controls.Add(pane)
-            form.Show()
-            Dim pic = pane.Controls.OfType(Of PictureBox)().Single()
+        Host.Load()
+        Using form = WordHost.AddInHost.ShowPane("ImagePane")
+            Dim pic = form.Controls.OfType(Of EZFormat.ImagePane)().Single().Controls.OfType(Of PictureBox)().Single()
             Assert.True(WaitFor(Function() pic.Image IsNot Nothing))
             Assert.Equal(200, pic.Image.Width)
         End Using

@@ -38,6 +38,13 @@ Public Module Host
         End Using
     End Function
 
+    ''' <summary>The document as its saved file holds it.</summary>
+    Public Function Saved(doc As Word.Document) As String
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "ezformat-saved.xml")
+        doc.SaveAs2(path)
+        Return File.ReadAllText(path)
+    End Function
+
     Public Function Text(Optional doc As Word.Document = Nothing) As String
         Return If(doc, WordHost.AddInHost.App.ActiveDocument).Content.Text
     End Function

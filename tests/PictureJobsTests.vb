@@ -68,6 +68,9 @@ Public Class CaptionJobsTests
         Assert.Equal("图示意图|图名下一段|末段|", Paragraphs(doc))
         Assert.Equal(Word.WdParagraphAlignment.wdAlignParagraphCenter, doc.Paragraphs(1).Range.ParagraphFormat.Alignment)
         Assert.Equal(Word.WdParagraphAlignment.wdAlignParagraphLeft, doc.Paragraphs(3).Range.ParagraphFormat.Alignment)
+        Host.SelectText("末段")
+        Host.Click("tizhu1")
+        Assert.Equal("图示意图|图名下一段|图末段图名|", Paragraphs(doc))
     End Sub
 
     <Theory>
@@ -91,16 +94,20 @@ Public Class CaptionJobsTests
 End Class
 
 Public Class TableJobsTests
-    Private Const TableDoc As String = "<p>前</p><table><tr><td>h1</td><td>h2</td></tr><tr><td>a</td><td>1</td></tr><tr><td>b</td><td>2</td></tr><tr><td>c</td><td>3</td></tr><tr><td>d</td><td>4</td></tr></table><p>后</p>"
+    Private Const Grid As String = "<borders><border type=""-1"" LineStyle=""1""/><border type=""-2"" LineStyle=""1""/><border type=""-3"" LineStyle=""1""/>" &
+        "<border type=""-4"" LineStyle=""1""/><border type=""-5"" LineStyle=""1""/><border type=""-6"" LineStyle=""1""/></borders>"
+    Private Const TableDoc As String = "<p>前</p><table>" & Grid & "<tr><td>h1</td><td>h2</td></tr><tr><borders><border type=""-3"" LineStyle=""1""/></borders><td>a</td><td>1</td></tr><tr><td>b</td><td>2</td></tr><tr><td>c</td><td>3</td></tr><tr><td>d</td><td>4</td></tr></table><p>后</p>"
 
     <Fact>
     Public Sub Shanxianbiao_ThreeLineBorders_NoTableWarns()
         Dim doc = Host.OpenDoc(TableDoc)
-        doc.Tables(1).Borders.Enable = True
         Host.SelectText("a")
         Host.Click("shanxianbiao")
         Dim t = doc.Tables(1)
-        Assert.Equal(Word.WdLineStyle.wdLineStyleNone, t.Borders(Word.WdBorderType.wdBorderLeft).LineStyle)
+        For Each type In {-2, -4, -5, -6}
+            Assert.Equal(Word.WdLineStyle.wdLineStyleNone, t.Borders(CType(type, Word.WdBorderType)).LineStyle)
+        Next
+        Assert.Equal(Word.WdLineStyle.wdLineStyleNone, t.Rows(2).Borders(Word.WdBorderType.wdBorderBottom).LineStyle)
         Assert.Equal(Word.WdLineStyle.wdLineStyleSingle, t.Borders(Word.WdBorderType.wdBorderTop).LineStyle)
         Assert.Equal(Word.WdLineWidth.wdLineWidth150pt, t.Borders(Word.WdBorderType.wdBorderTop).LineWidth)
         Assert.Equal(Word.WdLineWidth.wdLineWidth150pt, t.Borders(Word.WdBorderType.wdBorderBottom).LineWidth)

@@ -3,7 +3,7 @@ Imports Word = Microsoft.Office.Interop.Word
 Public Class BookmarkJobsTests
     <Fact>
     Public Sub Book1ToBook6_CreateListReferenceShowHideDelete()
-        Dim doc = Host.OpenDoc("<p>重要结论在此。</p><p>引用处：</p>")
+        Dim doc = Host.OpenDoc("<p><bookmark name=""_Ref1"">重要</bookmark>结论在此。</p><p>引用处：<field code="" REF _Ref1 \h "">旧</field></p>")
         Host.SelectText("重要结论")
         Host.Click("book1")
         Dim bm = doc.Bookmarks.Cast(Of Word.Bookmark)().Single()
@@ -16,15 +16,17 @@ Public Class BookmarkJobsTests
         cursor.Collapse(Word.WdCollapseDirection.wdCollapseEnd)
         cursor.Select()
         Host.Click("book3")
-        Assert.Equal("重要结论在此。" & vbCr & "引用处：重要结论" & vbCr, Host.Text())
+        Assert.Equal("重要结论在此。" & vbCr & "引用处：重要结论旧" & vbCr, Host.Text())
         Assert.Equal(Word.WdFieldType.wdFieldRef, doc.Fields(1).Type)
         Host.Click("book4")
         Assert.True(doc.ActiveWindow.View.ShowBookmarks)
         Host.Click("book5")
         Assert.False(doc.ActiveWindow.View.ShowBookmarks)
-        Host.SelectText("在此")
+        Host.SelectText("要结")
         Host.Click("book6")
         Assert.Equal(0, doc.Bookmarks.Count)
+        doc.Fields(2).Update()
+        Assert.Equal("重要", doc.Fields(2).Result.Text)
     End Sub
 
     <Fact>
@@ -88,15 +90,16 @@ Public Class FieldJobsTests
     Public Sub Refresh2_TypedReferencesAndCitationsBecomeFields()
         Dim doc = Host.OpenDoc(
             "<p>见<field code="" REF _Ref1 \h "">图 1</field>和<field code="" REF _Ref2 \h "">表 2</field>" &
-            "<field code="" ADDIN ZOTERO_ITEM CSL_CITATION {&quot;id&quot;:1} "">(Smith, 2020)</field>。" &
-            "又见图1和表 2，另见图 12 (Smith, 2020)。</p>" &
+            "<field code="" ADDIN ZOTERO_ITEM CSL_CITATION {&quot;id&quot;:1} "">(Smith, 2020)</field>" &
+            "<field code="" ADDIN ZOTERO_ITEM CSL_CITATION {&quot;id&quot;:2} "">(Li and Wang, 2019)</field>。" &
+            "又见图1和表 2，另见图 12 (Smith, 2020)(Li and Wang, 2019)。</p>" &
             "<p><bookmark name=""_Ref1"">图 1</bookmark></p><p><bookmark name=""_Ref2"">表 2</bookmark></p>")
         doc.Paragraphs(1).Range.Select()
         Host.Click("refresh2")
         Dim codes = doc.Fields.Cast(Of Word.Field)().Select(Function(f) f.Code.Text.Trim()).ToList()
-        Assert.Equal({"REF _Ref1 \h", "REF _Ref2 \h", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}",
-                      "REF _Ref1 \h \* MERGEFORMAT", "REF _Ref2 \h \* MERGEFORMAT", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}"}, codes)
-        Assert.Equal("见图 1和表 2(Smith, 2020)。又见 图 1和 表 2，另见图 12 (Smith, 2020)。", doc.Paragraphs(1).Range.Text.TrimEnd(ChrW(13)))
+        Assert.Equal({"REF _Ref1 \h", "REF _Ref2 \h", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":2}",
+                      "REF _Ref1 \h \* MERGEFORMAT", "REF _Ref2 \h \* MERGEFORMAT", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":2}"}, codes)
+        Assert.Equal("见图 1和表 2(Smith, 2020)(Li and Wang, 2019)。又见 图 1和 表 2，另见图 12 (Smith, 2020)(Li and Wang, 2019)。", doc.Paragraphs(1).Range.Text.TrimEnd(ChrW(13)))
     End Sub
 
     <Fact>

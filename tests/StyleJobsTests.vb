@@ -7,11 +7,12 @@ Public Class StyleJobsTests
         "<p style=""标题 3"">（2）研究内容</p>" &
         "<p style=""标题 4"">1.1.1.1 细节</p>" &
         "<p>正文段落，见<field code="" REF _Ref9 \h "">旧结果</field>。</p>" &
-        "<p><shape type=""picture"" width=""200"" height=""100"" floating=""true""/></p>" &
+        "<p><shape type=""picture"" width=""200"" height=""100"" floating=""true""/><shape type=""ole"" progid=""Equation.DSMT4"" classtype=""Equation.DSMT4"" width=""90"" height=""30"" floating=""true""/></p>" &
         "<p>图1.1 结果示意</p>" &
         "<p>表 2 数据表</p>" &
         "<table><tr><td>名称</td><td>数值</td></tr></table>" &
-        "<p>公式如下<shape type=""ole"" progid=""Equation.DSMT4"" classtype=""Equation.DSMT4"" width=""90"" height=""30""/>其中</p>" &
+        "<p>损失函数定义为<shape type=""ole"" progid=""Equation.DSMT4"" classtype=""Equation.DSMT4"" width=""90"" height=""30""/>，其中</p>" &
+        "<p><shape type=""ole"" progid=""Equation.DSMT4"" classtype=""Equation.DSMT4"" width=""90"" height=""30""/>" & vbTab & "(3)</p>" &
         "<p>图 5 第二幅图</p>" &
         "<p><bookmark name=""_Ref9"">新结果</bookmark></p>"
 
@@ -47,9 +48,9 @@ Public Class StyleJobsTests
         Dim doc = Host.OpenDoc(Thesis)
         Dim seen = Host.Click("OneSuper")
         Assert.Equal({"标题 1:绪论", "标题 2:研究背景", "标题 3:研究内容", "标题 4:细节",
-                      "正文更新:正文段落，见新结果。", "图件:" & ChrW(1), "图名:图1 结果示意", "表名:表1 数据表",
-                      "表格:名称", "表格:数值", "公式:()" & vbTab & ChrW(1) & vbTab, "图名:公式图2 第二幅图", "正文更新:新结果"}, Lines(doc))
-        Assert.Equal(0, doc.Shapes.Count)
+                      "正文更新:正文段落，见新结果。", "图件:" & ChrW(1) & ChrW(1), "图名:图1 结果示意", "表名:表1 数据表",
+                      "表格:名称", "表格:数值", "正文更新:损失函数定义为" & ChrW(1) & "，其中", "公式:()" & vbTab & ChrW(1) & vbTab, "图名:公式图2 第二幅图", "正文更新:新结果"}, Lines(doc))
+        Assert.Equal(Microsoft.Office.Core.MsoShapeType.msoEmbeddedOLEObject, doc.Shapes.Cast(Of Word.Shape)().Single().Type)
         Assert.Contains("SEQ 图 \* ARABIC", doc.Fields(2).Code.Text)
         Assert.Contains("SEQ 表 \* ARABIC", doc.Fields(3).Code.Text)
         Assert.Contains(seen, Function(s) s.Contains("匹配完成。用时："))
@@ -72,10 +73,12 @@ Public Class StyleJobsTests
         Host.Click("style2")
         Assert.Equal("表格:名称", Lines(doc)(8))
         Host.Click("style3")
-        Assert.Equal("图件:" & ChrW(1), Lines(doc)(5))
+        Assert.Equal("图件:" & ChrW(1) & ChrW(1), Lines(doc)(5))
         Host.Click("style4")
-        Assert.StartsWith("公式:公式如下", Lines(doc)(10))
+        Assert.Equal("正文更新:损失函数定义为" & ChrW(1) & "，其中", Lines(doc)(10))
+        Assert.StartsWith("公式:", Lines(doc)(11))
         Host.Click("style5")
+        Assert.Equal("正文更新:损失函数定义为" & ChrW(1) & "，其中", Lines(doc)(10))
         Assert.Equal("图名:图1 结果示意", Lines(doc)(6))
         Assert.Equal("表名:表1 数据表", Lines(doc)(7))
     End Sub
@@ -125,7 +128,17 @@ Public Class StyleJobsTests
     <InlineData("<shape type=""ole"" progid=""Excel.Sheet"" classtype=""Excel.Sheet""/>", False)>
     <InlineData("<shape type=""picture""/>", False)>
     Public Sub Style4_RecognisesEquations(shape As String, isEquation As Boolean)
-        Dim doc = Host.OpenDoc("<p>前" & shape & "</p>")
+        Dim doc = Host.OpenDoc("<p>" & shape & vbTab & "(2-1)</p>")
+        Host.Click("templeinput")
+        Host.Click("style4")
+        Assert.Equal(If(isEquation, "公式", "正文"), StyleOf(doc.Paragraphs(1)))
+    End Sub
+
+    <Theory>
+    <InlineData(" （3.2）", True)>
+    <InlineData("(1)(2)", False)>
+    Public Sub Style4_TakesOnlyParagraphsHoldingAnEquationAndAnOldNumber(rest As String, isEquation As Boolean)
+        Dim doc = Host.OpenDoc("<p><shape type=""ole"" progid=""Equation.3"" classtype=""Equation.3""/>" & rest & "</p>")
         Host.Click("templeinput")
         Host.Click("style4")
         Assert.Equal(If(isEquation, "公式", "正文"), StyleOf(doc.Paragraphs(1)))
@@ -145,6 +158,13 @@ Public Class TemplateJobsTests
         Assert.Equal(h1Size, doc.Styles("标题 1").Font.Size)
         Assert.Equal(bodyLine, doc.Styles("正文更新").ParagraphFormat.LineSpacing)
         Assert.NotNull(doc.Styles("图件"))
+        Dim x = XDocument.Parse(Saved(doc))
+        For Each level In {1, 2, 3, 4}
+            Dim st = x.Descendants("style").Single(Function(e) e.Attribute("name").Value = "标题 " & level)
+            Assert.Equal("标题多级列表", st.Attribute("ListTemplate").Value)
+        Next
+        Dim lt = x.Descendants("list").Single(Function(e) e.Attribute("name").Value = "标题多级列表")
+        Assert.Equal("%1.%2", lt.Elements("level")(1).Attribute("NumberFormat").Value)
     End Sub
 
     <Fact>

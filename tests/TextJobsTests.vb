@@ -122,17 +122,20 @@ Public Class TextJobsTests
 
     <Fact>
     Public Sub FontButtons_SetTheNamesTheCodeSets()
-        Dim doc = Host.OpenDoc("<p>中文abc</p>")
+        Dim runs = "<p><r NameAscii=""Arial"">中文abc</r></p>"
+        Dim doc = Host.OpenDoc(runs)
         Host.SelectText("all")
         Host.Click("Font1")
-        Assert.Equal("Times New Roman", doc.Content.Font.Name)
+        Assert.Equal("Times New Roman", doc.Content.Font.NameAscii)
+        Assert.DoesNotContain("Arial", Saved(doc))
+        doc = Host.OpenDoc(runs)
         doc.Range(0, 5).Select()
         Host.Click("Font2")
         Assert.Equal("宋体", doc.Range(0, 5).Font.NameFarEast)
-        doc.Range(0, 5).Font.NameAscii = "Arial"
         Host.Click("Font3")
-        Assert.Equal("Times New Roman", doc.Range(0, 5).Font.NameAscii)
+        Assert.Equal("Times New Roman", doc.Range(0, 5).Font.Name)
         Assert.Equal("宋体", doc.Range(0, 5).Font.NameFarEast)
+        Assert.DoesNotContain("Arial", Saved(doc))
     End Sub
 
     <Fact>

@@ -9,6 +9,7 @@ Namespace Microsoft.Office.Core
     End Enum
 
     Public Enum MsoShapeType
+        msoEmbeddedOLEObject = 7
         msoPicture = 13
     End Enum
 

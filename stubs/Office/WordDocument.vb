@@ -215,6 +215,11 @@ Namespace Microsoft.Office.Interop.Word
                         pair.Item2(kv.Key) = kv.Value
                     Next
                 Next
+                ' As in Word, a style linked to a list template brings that list template along.
+                Dim lt As ListTemplate = source.ListTemplates.List.FirstOrDefault(Function(x) x.Name = CStr(s.Settings.GetV("ListTemplate", Nothing)))
+                If lt Is Nothing Then Continue For
+                ListTemplates.List.RemoveAll(Function(x) x.Name = lt.Name)
+                ListTemplates.List.Add(lt)
             Next
         End Sub
 
@@ -354,18 +359,14 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         ''' <summary>
-        ''' Inserts at p. Positions after p move by the count; a range starting at p starts after the new
+        ''' Inserts at p, never after the final paragraph mark (as in Word). Positions after p move by the count; a range starting at p starts after the new
         ''' text (a collapsed one moves whole); a range ending at p keeps its end; the target grows over it.
         ''' </summary>
         Friend Sub Insert(p As Integer, items As List(Of CharItem), target As Range)
             If items.Count = 0 Then Return
             Dim n As Integer = items.Count
-            p = Math.Max(0, Math.Min(p, Chars.Count))
-            Dim atEnd As Boolean = p = Chars.Count AndAlso Chars.Count > 0
+            p = Math.Max(0, Math.Min(p, Chars.Count - 1))
             Chars.InsertRange(p, items)
-            If atEnd AndAlso items(n - 1).Para Is Nothing Then
-                Chars.Add(New CharItem With {.Ch = vbCr, .Para = Chars(p - 1).Para.Clone()})
-            End If
             For Each r As Range In LiveRanges()
                 If r Is target Then
                     r._end += n
@@ -990,13 +991,17 @@ Namespace Microsoft.Office.Interop.Word
             _doc.BookmarkList.Add(bm)
             Return bm
         End Function
+        ''' <summary>As in Word while ShowHidden is False (the code never sets it): hidden bookmarks, named "_…", are left out.</summary>
+        Private Function Shown() As List(Of Bookmark)
+            Return _doc.BookmarkList.Where(Function(b) Not b.Name.StartsWith("_")).OrderBy(Function(b) b.Name, StringComparer.OrdinalIgnoreCase).ToList()
+        End Function
         Public ReadOnly Property Count As Integer
             Get
-                Return _doc.BookmarkList.Count
+                Return Shown().Count
             End Get
         End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _doc.BookmarkList.OrderBy(Function(b) b.Name, StringComparer.OrdinalIgnoreCase).ToList().GetEnumerator()
+            Return Shown().GetEnumerator()
         End Function
     End Class
 
@@ -1090,7 +1095,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
     End Class
 
-    ''' <summary>A floating (not inline) picture.</summary>
+    ''' <summary>A floating (not inline) picture or OLE object.</summary>
     Public Class Shape
         Private ReadOnly _inner As InlineShape
         Friend Sub New(inner As InlineShape)
@@ -1098,7 +1103,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
         Public ReadOnly Property Type As MsoShapeType
             Get
-                Return MsoShapeType.msoPicture
+                Return If(_inner.OLEFormat Is Nothing, MsoShapeType.msoPicture, MsoShapeType.msoEmbeddedOLEObject)
             End Get
         End Property
         Public Function ConvertToInlineShape() As InlineShape
@@ -1180,14 +1185,21 @@ Namespace Microsoft.Office.Interop.Word
                 Return Items(CInt(Index))
             End Get
         End Property
-        ''' <summary>False clears every border; True gives all four single lines.</summary>
-        Public Property Enable As Integer
-            Get
-                Return If(Items.Values.Any(Function(b) b.LineStyle <> WdLineStyle.wdLineStyleNone), -1, 0)
-            End Get
+        ''' <summary>The table these borders belong to; Nothing for a row's.</summary>
+        Friend Table As Table
+        ''' <summary>
+        ''' False clears every border, True rules every one single; a table's take in its inside lines
+        ''' (types -5 and -6) and its rows' own borders.
+        ''' </summary>
+        Public WriteOnly Property Enable As Integer
             Set(value As Integer)
-                For Each t As WdBorderType In {WdBorderType.wdBorderTop, WdBorderType.wdBorderLeft, WdBorderType.wdBorderBottom, WdBorderType.wdBorderRight}
-                    Item(t).LineStyle = If(value <> 0, WdLineStyle.wdLineStyleSingle, WdLineStyle.wdLineStyleNone)
+                Dim types As IEnumerable(Of Integer) = {-1, -2, -3, -4}.Concat(If(Table Is Nothing, New Integer() {}, {-5, -6}))
+                For Each t As Integer In types.Concat(Items.Keys.ToList()).Distinct().ToList()
+                    Item(CType(t, WdBorderType)).LineStyle = If(value <> 0, WdLineStyle.wdLineStyleSingle, WdLineStyle.wdLineStyleNone)
+                Next
+                If Table Is Nothing Then Return
+                For Each r As Row In Table.RowList
+                    r.Borders.Enable = value
                 Next
             End Set
         End Property
@@ -1229,6 +1241,7 @@ Namespace Microsoft.Office.Interop.Word
 
         Friend Sub New(doc As Document)
             Me.Doc = doc
+            Borders.Table = Me
         End Sub
 
         Public ReadOnly Property Rows As Rows

@@ -29,7 +29,7 @@ Namespace Microsoft.Office.Interop.Word
         Inherits FormatHolder
         Friend Const Undefined As Integer = 9999999
         Friend Shared ReadOnly Defaults As New Dictionary(Of String, Object) From {
-            {"Name", "Times New Roman"}, {"NameAscii", "Times New Roman"}, {"NameOther", "Times New Roman"},
+            {"NameAscii", "Times New Roman"}, {"NameOther", "Times New Roman"},
             {"NameFarEast", "宋体"}, {"Size", 10.5}, {"Bold", 0}, {"Color", WdColor.wdColorAutomatic}, {"Position", 0}}
         Private ReadOnly _range As Range
 
@@ -67,12 +67,14 @@ Namespace Microsoft.Office.Interop.Word
             Next
         End Sub
 
+        ''' <summary>As in Word, the font for Latin text: it is NameAscii, and setting it sets NameOther too.</summary>
         Public Property Name As String
             Get
-                Return CStr(GetV("Name", Nothing))
+                Return NameAscii
             End Get
             Set(value As String)
-                SetV("Name", value)
+                NameAscii = value
+                NameOther = value
             End Set
         End Property
         Public Property NameAscii As String

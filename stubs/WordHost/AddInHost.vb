@@ -159,6 +159,15 @@ Public Module AddInHost
         Return sb.ToString()
     End Function
 
+    ''' <summary>Word's custom task pane: the add-in's control of that class name, shown in a window that stays open.</summary>
+    Public Function ShowPane(className As String) As System.Windows.Forms.Form
+        Dim t As Type = AddIn.GetType().Assembly.GetTypes().First(Function(x) x.Name = className)
+        Dim pane As New System.Windows.Forms.Form With {.Text = className, .Width = 320, .Height = 480}
+        pane.Controls.Add(DirectCast(Activator.CreateInstance(t), System.Windows.Forms.Control))
+        pane.Show()
+        Return pane
+    End Function
+
     ''' <summary>Keeps the message loop running for the given time.</summary>
     Public Sub Wait(seconds As Double)
         Dim until As DateTime = DateTime.Now.AddSeconds(seconds)

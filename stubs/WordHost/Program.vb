@@ -6,7 +6,7 @@ Public Module Program
     <STAThread>
     Public Function Main(args As String()) As Integer
         If args.Length = 0 Then
-            Console.Error.WriteLine("usage: WordHost DOC [COMMAND]...   commands: select all|TEXT|START END, click ID, wait SECONDS, ribbon, show, save FILE")
+            Console.Error.WriteLine("usage: WordHost DOC [COMMAND]...   commands: select all|TEXT|START END, click ID, pane CLASS, wait SECONDS, ribbon, show, save FILE")
             Return 2
         End If
         Threading.SynchronizationContext.SetSynchronizationContext(New System.Windows.Forms.WindowsFormsSynchronizationContext())
@@ -43,6 +43,7 @@ Public Module Program
             Case "select" : AddInHost.SelectText(rest)
             Case "click"
                 AddInHost.Click(rest)
+            Case "pane" : AddInHost.ShowPane(rest)
             Case "wait" : AddInHost.Wait(Double.Parse(rest, Globalization.CultureInfo.InvariantCulture))
             Case "ribbon" : Console.Write(AddInHost.DescribeRibbon())
             Case "show" : Console.Write(AddInHost.Show())
