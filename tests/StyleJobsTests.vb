@@ -121,24 +121,16 @@ Public Class StyleJobsTests
     End Sub
 
     <Theory>
-    <InlineData("<shape type=""ole"" progid=""Equation.3"" classtype=""Equation.3""/>", True)>
-    <InlineData("<shape type=""ole"" progid=""x"" classtype=""MathType.Document""/>", True)>
-    <InlineData("<shape type=""ole"" progid=""x"" classtype=""DSMT4""/>", True)>
-    <InlineData("<shape type=""picture"" alt=""MathType 6.0 Equation""/>", True)>
+    <InlineData("<shape type=""ole"" progid=""Equation.3"" classtype=""Equation.3""/>" & vbTab & "(2-1)", True)>
+    <InlineData("<shape type=""ole"" progid=""x"" classtype=""MathType.Document""/>" & vbTab & "(2-1)", True)>
+    <InlineData("<shape type=""ole"" progid=""x"" classtype=""DSMT4""/>" & vbTab & "(2-1)", True)>
+    <InlineData("<shape type=""picture"" alt=""MathType 6.0 Equation""/>" & vbTab & "(2-1)", True)>
     <InlineData("<shape type=""ole"" progid=""Excel.Sheet"" classtype=""Excel.Sheet""/>", False)>
     <InlineData("<shape type=""picture""/>", False)>
-    Public Sub Style4_RecognisesEquations(shape As String, isEquation As Boolean)
-        Dim doc = Host.OpenDoc("<p>" & shape & vbTab & "(2-1)</p>")
-        Host.Click("templeinput")
-        Host.Click("style4")
-        Assert.Equal(If(isEquation, "公式", "正文"), StyleOf(doc.Paragraphs(1)))
-    End Sub
-
-    <Theory>
-    <InlineData(" （3.2）", True)>
-    <InlineData("(1)(2)", False)>
-    Public Sub Style4_TakesOnlyParagraphsHoldingAnEquationAndAnOldNumber(rest As String, isEquation As Boolean)
-        Dim doc = Host.OpenDoc("<p><shape type=""ole"" progid=""Equation.3"" classtype=""Equation.3""/>" & rest & "</p>")
+    <InlineData("<shape type=""ole"" progid=""Equation.3"" classtype=""Equation.3""/> （3.2）", True)>
+    <InlineData("<shape type=""ole"" progid=""Equation.3"" classtype=""Equation.3""/>(1)(2)", False)>
+    Public Sub Style4_TakesParagraphsHoldingAnEquationAndAtMostAnOldNumber(content As String, isEquation As Boolean)
+        Dim doc = Host.OpenDoc("<p>" & content & "</p>")
         Host.Click("templeinput")
         Host.Click("style4")
         Assert.Equal(If(isEquation, "公式", "正文"), StyleOf(doc.Paragraphs(1)))

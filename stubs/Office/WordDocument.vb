@@ -359,8 +359,9 @@ Namespace Microsoft.Office.Interop.Word
         End Function
 
         ''' <summary>
-        ''' Inserts at p, never after the final paragraph mark (as in Word). Positions after p move by the count; a range starting at p starts after the new
-        ''' text (a collapsed one moves whole); a range ending at p keeps its end; the target grows over it.
+        ''' Inserts at p, never after the final paragraph mark (as in Word). Positions after p move by the
+        ''' count; a range starting at p starts after the new text (a collapsed one moves whole); a range
+        ''' ending at p keeps its end; the target grows over it.
         ''' </summary>
         Friend Sub Insert(p As Integer, items As List(Of CharItem), target As Range)
             If items.Count = 0 Then Return
