@@ -21,12 +21,12 @@ Public Class ImagePane
                          Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12 Or Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls
                          Using wc As New Net.WebClient()
                              Dim data() As Byte = wc.DownloadData("https://www.imagehost.example/images/RockFallDyn2D/RockFallDyn2D-4.png")
-                             Using ms As New IO.MemoryStream(data)
-                                 Dim img As Image = Image.FromStream(ms)
-                                 ' The PictureBox belongs to the UI thread, so the image is
-                                 ' assigned through Invoke.
-                                 pic.Invoke(New MethodInvoker(Sub() pic.Image = img))
-                             End Using
+                             ' The stream stays open: GDI+ reads from it for as long as the image lives.
+                             Dim ms As New IO.MemoryStream(data)
+                             Dim img As Image = Image.FromStream(ms)
+                             ' The PictureBox belongs to the UI thread, so the image is
+                             ' assigned through Invoke.
+                             pic.Invoke(New MethodInvoker(Sub() pic.Image = img))
                          End Using
                      Catch ex As Exception
                      End Try

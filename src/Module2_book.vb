@@ -4,7 +4,7 @@ Imports Microsoft.Office.Interop.Word
 Module Module2_book
     Public refNumber As String      ' 存储要引用的编号
     ''' <summary>
-    ''' Holds the last created bookmark name. 选择书签 replaces it with a CrLf-separated list of names.
+    ''' Holds the last created bookmark name. 选择书签 replaces it with the first bookmark it finds.
     ''' </summary>
     Public bookmarkName As String      ' 存储要引用的书签名
     ' 1. 创建书签
@@ -129,8 +129,8 @@ Module Module2_book
                         End If
                 End Select
             Next
-            ' Overwrites the stored name even when no bookmark matched.
-            bookmarkName = result
+            ' The first bookmark found is remembered; with none, the stored name is kept.
+            If count > 0 Then bookmarkName = result.Substring(0, result.IndexOf(vbCrLf))
         Catch
 
         End Try

@@ -45,18 +45,20 @@ Module Module3_tizhu
         rSeq = r.Characters(1)
         r.InsertBefore(strPre)
         rPre = r.Characters(1)
-        r.InsertAfter(strSuf)
+        ' The suffix goes before the paragraph mark, so it stays in the caption paragraph.
+        r.Characters(r.Characters.Count).InsertBefore(strSuf)
         rSuf = r.Characters(r.Characters.Count)
 
         ' bBefore places strSeq before that original first character, otherwise after it. Only the
-        ' 公式 variants pass a non-empty strSeq; the others insert nothing here.
+        ' 公式 variants pass a non-empty strSeq; the others insert nothing here. The Fig space goes
+        ' before that character, between the prefix and the paragraph's text.
         If bBefore = True Then
             rSeq.InsertBefore(strSeq)
             '输入法无法直接输入不间断空格（需要用Ctrl+Shift+Space输入），因此需要先输入一个普通空格，再替换为不间断空格
-            If bSpace = True Then rSeq.InsertAfter(" ")
+            If bSpace = True Then rSeq.InsertBefore(" ")
         Else
             rSeq.InsertAfter(strSeq)
-            If bSpace = True Then rSeq.InsertAfter(" ")
+            If bSpace = True Then rSeq.InsertBefore(" ")
         End If
 
         ' Centering applies to the whole paragraph. The English variants leave the alignment

@@ -14,8 +14,10 @@ Partial Module Module4_style
         Dim startTime As Double = DateAndTime.Timer
         ' 关闭屏幕刷新以提高性能
         app.ScreenUpdating = False
+        Dim previousUpdateFieldsAtPrint As Boolean = app.Options.UpdateFieldsAtPrint
         app.Options.UpdateFieldsAtPrint = False
 
+        Dim failed As Boolean = False
         '任何排版要包括所有内容：文档、正文标题、摘要、正文
         '应用样式
         Try
@@ -58,16 +60,17 @@ Partial Module Module4_style
             Catch
             End Try
         Catch ex As Exception
+            failed = True
             MsgBox("匹配过程中出错: " & ex.Message)
         Finally
             ' 恢复 Word 应用程序的设置
             app.ScreenUpdating = True
-            ' Both options are set back to True, not to the values they had before the run.
-            app.Options.UpdateFieldsAtPrint = True
+            ' Screen updating is set back to True, the print option to its value before the run.
+            app.Options.UpdateFieldsAtPrint = previousUpdateFieldsAtPrint
             ' 计算运行时间并显示提示
             Dim elapsedTime As Double = DateAndTime.Timer - startTime
-            ' This runs in Finally, so the completion message appears even after an error message.
-            MsgBox("匹配完成。用时：" & Format(elapsedTime, "0.0") & " 秒")
+            ' The completion message is left out after an error message.
+            If Not failed Then MsgBox("匹配完成。用时：" & Format(elapsedTime, "0.0") & " 秒")
         End Try
     End Sub
 
@@ -114,6 +117,7 @@ Partial Module Module4_style
         End If
 
         app.ScreenUpdating = False
+        Dim previousUpdateFieldsAtPrint As Boolean = app.Options.UpdateFieldsAtPrint
         app.Options.UpdateFieldsAtPrint = False
 
         Try
@@ -122,7 +126,7 @@ Partial Module Module4_style
             MessageBox.Show("导入出错: " & ex.Message, "错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             app.ScreenUpdating = True
-            app.Options.UpdateFieldsAtPrint = True
+            app.Options.UpdateFieldsAtPrint = previousUpdateFieldsAtPrint
         End Try
     End Sub
     Public Sub 载入我的模板()
@@ -148,6 +152,7 @@ Partial Module Module4_style
         Dim templatePath As String = ofd.FileName
 
         app.ScreenUpdating = False
+        Dim previousUpdateFieldsAtPrint As Boolean = app.Options.UpdateFieldsAtPrint
         app.Options.UpdateFieldsAtPrint = False
 
         Try
@@ -160,7 +165,7 @@ Partial Module Module4_style
             MessageBox.Show("导入出错: " & ex.Message, "错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             app.ScreenUpdating = True
-            app.Options.UpdateFieldsAtPrint = True
+            app.Options.UpdateFieldsAtPrint = previousUpdateFieldsAtPrint
         End Try
     End Sub
     '调用样式 - 综合排版主命令按钮
@@ -172,6 +177,7 @@ Partial Module Module4_style
         Dim startTime As Double = DateAndTime.Timer
         ' 关闭屏幕刷新以提高性能
         app.ScreenUpdating = False
+        Dim previousUpdateFieldsAtPrint As Boolean = app.Options.UpdateFieldsAtPrint
         app.Options.UpdateFieldsAtPrint = False
 
         '任何排版要包括所有内容：文档、正文标题、摘要、正文
@@ -207,7 +213,7 @@ Partial Module Module4_style
         Finally
             ' 恢复 Word 应用程序的设置
             app.ScreenUpdating = True
-            app.Options.UpdateFieldsAtPrint = True
+            app.Options.UpdateFieldsAtPrint = previousUpdateFieldsAtPrint
         End Try
     End Sub
     '获取文本显示宽度（中文=2，英文=1）
@@ -370,7 +376,8 @@ Partial Module Module4_style
             '完成公式的位置等编排后，重新加载公式
             公式()
 
-        Catch
+        Catch ex As Exception
+            MsgBox("公式编号出错: " & ex.Message)
         End Try
     End Sub
     '按大纲等级，同时为1到4级，识别并删除多余序号
@@ -392,7 +399,7 @@ Partial Module Module4_style
           "(?:\(\d+(?:\.\d+)*\))" & "|" &
        "(?:（\d+(?:\.\d+)*）)" & "|" &
        "(?:\d+(?:\.\d+)*）)" & "|" &
-     "(?:\d+(?:\.\d+)*\.?))" & "[ \t\u3000]*"
+     "(?:\d+(?:(?:\.\d+)+\.?|\.|(?=[ \t\u3000]))))" & "[ \t\u3000]*"
         Dim numMatch As Match = Regex.Match(paraText, pattern, RegexOptions.IgnoreCase)
 
         If numMatch.Success AndAlso numMatch.Length > 0 Then
@@ -407,10 +414,11 @@ Partial Module Module4_style
 
         '兜底处理：有空格就删除到第一个空格为止
         Dim spaceIndex As Integer = paraText.IndexOf(" "c)
-        ' Fallback when no number is recognised: text up to and including the first half-width
-        ' space is deleted, so "概述 研究背景" becomes "研究背景". A space at position 0 does not count, and
-        ' a heading without a space is left unchanged.
-        If spaceIndex > 0 Then
+        ' Fallback when no number is recognised: a first word made only of numerals, brackets
+        ' and 、 or dots is deleted up to and including the first half-width space, so "一、 绪论"
+        ' becomes "绪论" and "研究 背景" stays. A space at position 0 does not count, and a heading
+        ' without a space is left unchanged.
+        If spaceIndex > 0 AndAlso Regex.IsMatch(paraText.Substring(0, spaceIndex), "^[\d一二三四五六七八九十百千万零〇()（）、.．]+$") Then
             Dim deleteRng As Word.Range = para.Range.Duplicate
             deleteRng.End = deleteRng.Start + spaceIndex + 1
             Try
@@ -461,7 +469,12 @@ Partial Module Module4_style
     ''' </summary>
     Public Sub 公式样式匹配()
         Dim app As Word.Application = Globals.ThisAddIn.Application
-        Dim doc As Word.Document = app.ActiveDocument
+        Dim doc As Word.Document = Nothing
+        ' ActiveDocument throws when no document is open; doc then stays Nothing.
+        Try
+            doc = app.ActiveDocument
+        Catch
+        End Try
         If doc Is Nothing Then
             MsgBox("请先打开一个 Word 文档！", MsgBoxStyle.Exclamation)
             Exit Sub

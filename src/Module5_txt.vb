@@ -24,8 +24,8 @@ Public Module Module5_txt
             Next
 
             MessageBox.Show("完成！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
-        Catch
-            ' 错误处理
+        Catch ex As Exception
+            MessageBox.Show("处理失败：" & ex.Message, "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
@@ -44,17 +44,22 @@ Public Module Module5_txt
             End If
 
             ' 设置查找文本
+            Dim scope As Word.Range = sel.Range
             sel.Find.Text = keyword
+            ' Word keeps the last find's options, so the keyword is set to match literally, in any
+            ' case, without wrapping.
+            sel.Find.Wrap = WdFindWrap.wdFindStop
+            sel.Find.MatchCase = False
+            sel.Find.MatchWildcards = False
             ' Each successful Execute moves the selection onto the match, so Paragraphs(1) is the
-            ' paragraph holding it. Find options other than the text are not set here, so whatever
-            ' case, whole word and wrap settings Word last used still apply.
-            Do While sel.Find.Execute()
+            ' paragraph holding it. A match outside the user's selection ends the loop.
+            Do While sel.Find.Execute() AndAlso sel.InRange(scope)
                 ' 删除包含关键字的段落
                 sel.Paragraphs(1).Range.Delete()
             Loop
 
-        Catch
-            ' 错误处理
+        Catch ex As Exception
+            MessageBox.Show("处理失败：" & ex.Message, "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
@@ -247,6 +252,7 @@ Public Module Module5_txt
                     .Format = False
                     .MatchCase = False
                     .MatchWholeWord = False
+                    .MatchWildcards = False
 
 
                     While .Execute()
@@ -305,6 +311,7 @@ Public Module Module5_txt
                     .Format = False
                     .MatchCase = False
                     .MatchWholeWord = False
+                    .MatchWildcards = False
 
                     While .Execute()
                         ' With wdFindStop the search may continue beyond the selection, so a match
@@ -345,11 +352,13 @@ Public Module Module5_txt
 
             ' 尝试在导出时带上背景（使底色一起导出）
             Dim originalFillColor As Integer = 0
+            Dim originalVisible As MsoTriState = MsoTriState.msoFalse
             Dim fillCaptured As Boolean = False
             ' The background is forced to solid white for the export and is put back or hidden
             ' afterwards.
             Try
                 originalFillColor = doc.Background.Fill.ForeColor.RGB
+                originalVisible = doc.Background.Fill.Visible
                 fillCaptured = True
 
                 doc.Background.Fill.Visible = MsoTriState.msoTrue
@@ -365,10 +374,11 @@ Public Module Module5_txt
 
 
             Try
-                ' A captured colour of 0 is handled like a failed capture: the fill is hidden
-                ' rather than restored.
-                If fillCaptured AndAlso originalFillColor <> 0 Then
+                ' The captured colour and visibility are put back; after a failed capture the
+                ' fill is hidden.
+                If fillCaptured Then
                     doc.Background.Fill.ForeColor.RGB = originalFillColor
+                    doc.Background.Fill.Visible = originalVisible
                 Else
                     doc.Background.Fill.Visible = MsoTriState.msoFalse
                 End If
@@ -400,6 +410,7 @@ Public Module Module5_txt
                 ' be matched literally for "?", "(" and ")" to be taken as plain characters.
                 .ClearFormatting()
                 .Replacement.ClearFormatting()
+                .MatchWildcards = False
                 .Forward = True
                 .Wrap = WdFindWrap.wdFindStop
 

@@ -29,6 +29,8 @@ Public Module Module6_RefreshZotero
             ' 1) 收集选区内已有域
             ' 映射：域结果文本(Trim后) -> 域的“前二十码”范围（起点=域前一个字符，终点=域结果尾后一个字符）
             Dim fieldHeadRangeByResultText As New Dictionary(Of String, Word.Range)(StringComparer.Ordinal)
+            ' Every field's range, so bracket text inside any of them is left alone.
+            Dim allHeadRanges As New List(Of Word.Range)
             Dim fld As Word.Field
             For Each fld In selRange.Fields
                 Try
@@ -40,11 +42,12 @@ Public Module Module6_RefreshZotero
                         ' Only spaces are trimmed from the key, and bracket text found later is
                         ' compared untrimmed, so it must equal this trimmed form exactly.
                         Dim resultText As String = fld.Result.Text.Trim(" "c)
+                        ' 取域代码起止扩展1个字符的“域前二十码”
+                        Dim headRange As Word.Range = DirectCast(doc, Word._Document).Range(fld.Code.Start - 1, fld.Result.End + 1)
+                        allHeadRanges.Add(headRange)
                         ' When two fields show the same text, the first one found supplies the
                         ' copy.
                         If Not fieldHeadRangeByResultText.ContainsKey(resultText) Then
-                            ' 取域代码起止扩展1个字符的“域前二十码”
-                            Dim headRange As Word.Range = DirectCast(doc, Word._Document).Range(fld.Code.Start - 1, fld.Result.End + 1)
                             fieldHeadRangeByResultText.Add(resultText, headRange.Duplicate)
                         End If
                     End If
@@ -78,8 +81,8 @@ Public Module Module6_RefreshZotero
                         ' 完全匹配域结果文本
                         If fieldHeadRangeByResultText.ContainsKey(parenText) Then
                             Dim headRange = fieldHeadRangeByResultText(parenText)
-                            ' 排除域内部：括号起始位置不能落在“域前二十码”范围内部
-                            If scanRange.Start < headRange.Start OrElse scanRange.End > headRange.End Then
+                            ' 排除域内部：括号起始位置不能落在任何一个“域前二十码”范围内部
+                            If Not allHeadRanges.Any(Function(h) scanRange.Start >= h.Start AndAlso scanRange.End <= h.End) Then
                                 ' 保存引用（注意复制，以免查找范围移动导致失效）
                                 candidateRanges.Add(scanRange.Duplicate)
                                 matchedHeadRanges.Add(headRange.Duplicate)
@@ -150,8 +153,9 @@ Public Module Module6_RefreshZotero
                         Catch
                         End Try
                     Next
-                Catch
+                Catch ex As Exception
                     ' 单项失败不影响其它项继续
+                    MessageBox.Show("刷新 Zotero 引用失败：" & ex.Message, "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End Try
             Next
 

@@ -282,8 +282,9 @@ Public Module Module9_FigTable
             Next
 
         Catch ex As Exception
+            MessageBox.Show("刷新图表引用失败：" & ex.Message, "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally
-            ' Runs on every path, including the early returns and any swallowed exception.
+            ' Runs on every path, including the early returns and a failure.
             app.ScreenUpdating = saveScreenUpdating
         End Try
     End Sub

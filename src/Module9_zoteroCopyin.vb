@@ -119,8 +119,8 @@ Module Module9_zoteroCopyin
             If t.Contains("[C]") Then Return ParseConferenceRecord(t)
             If t.Contains("[A]") Then Return ParseChapterRecord(t)
             If t.Contains("[M]") Then
-                ' // 分隔 -> 显式章节；否则为整部专著
-                If t.Contains("//") Then Return ParseChapterRecord(t)
+                ' // 分隔 -> 显式章节（网址里的 :// 不算）；否则为整部专著
+                If Regex.IsMatch(t, "(?<!:)//") Then Return ParseChapterRecord(t)
                 Return ParseBookRecord(t)
             End If
             If t.Contains("[R]") Then Return ParseReportRecord(t)
@@ -179,7 +179,7 @@ Module Module9_zoteroCopyin
             End While
 
             ' 拆出 刊名 ; 年 ; 卷(期) ; 起止页
-            Dim pat As String = "^(.*?)[,，]\s*(\d{4})\s*(?:[,，]\s*(\d+))?\s*(?:\(([\d\-]+)\))?\s*(?::\s*([\d\-\+]+))?\s*$"
+            Dim pat As String = "^(.*?)[,，]\s*(\d{4})\s*(?:[,，]\s*(\d+))?\s*(?:\(([\d\-]+)\))?\s*(?:[:：]\s*([\d\-\+]+))?\s*$"
             Dim journal As String = ""
             Dim year As String = ""
             Dim volume As String = ""
@@ -547,9 +547,9 @@ Module Module9_zoteroCopyin
         Try
             ' 1. 查找并提取DOI链接
             Dim doi As String = ""
-            ' The URL form is tried first. Replace with count 1 removes only the first link from
-            ' the line, so it cannot end up in the title or journal.
-            Dim doiPattern As String = "(https?://(?:dx\.)?doi\.org/[^\s]+)"
+            ' The link form, with or without its scheme, is tried first. Replace with count 1 removes
+            ' only the first link from the line, so it cannot end up in the title or journal.
+            Dim doiPattern As String = "((?:https?://)?(?:dx\.)?doi\.org/[^\s]+)"
             Dim m_doi As Match = Regex.Match(line, doiPattern, RegexOptions.IgnoreCase)
             If m_doi.Success Then
                 doi = m_doi.Groups(1).Value

@@ -63,7 +63,10 @@ Public NotInheritable Class ThisAddIn
             Dim key = "Software\Brarevex\EZFormat"
             ' The ?. operator makes a missing key yield Nothing instead of throwing. A stored
             ' value of any type is used through ToString and is sent unchanged.
-            Dim v As Object = Registry.CurrentUser.OpenSubKey(key)?.GetValue("UID")
+            Dim v As Object
+            Using existing = Registry.CurrentUser.OpenSubKey(key)
+                v = existing?.GetValue("UID")
+            End Using
             If v IsNot Nothing Then Return v.ToString()
 
             ' "N" format gives 32 hex digits with no hyphens or braces, e.g.

@@ -135,16 +135,18 @@ Public Class ExternalJobsTests
             "Li X. Chapter A[A]//Book B[M]. Beijing: Pub, 2011: 1-3.",
             "某研究院. 报告名[R]. (2021-03-05)",
             "Smith J, Lee K (2021). Title here. Journal Name. https://doi.org/10.1/abc",
+            "Kim H (2022). Bare title. Bare Journal. doi.org/10.2/xyz",
             "这一行什么也不是", ""}))
-        Assert.Equal({"JOUR", "THES", "CPAPER", "BOOK", "CHAP", "CHAP", "RPRT", "JOUR"},
+        Assert.Equal({"JOUR", "THES", "CPAPER", "BOOK", "CHAP", "CHAP", "RPRT", "JOUR", "JOUR"},
                      Regex.Matches(ris, "TY  - (\w+)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
-        Assert.Equal(8, Regex.Matches(ris, "ER  - ").Count)
+        Assert.Equal(9, Regex.Matches(ris, "ER  - ").Count)
         Assert.Contains("TY  - JOUR" & vbLf & "LA  - zh-CN" & vbLf & "AU  - 张三" & vbLf & "AU  - 李四" & vbLf & "TI  - 论文题目" & vbLf &
                         "T2  - 地理学报" & vbLf & "PY  - 2020" & vbLf & "VL  - 75" & vbLf & "IS  - 3" & vbLf & "SP  - 45" & vbLf & "EP  - 50" & vbLf & "DO  - 10.1000/xyz", ris)
         Assert.Contains("TI  - Chapter one" & vbLf, ris)
         Assert.Contains("A2  - Green, B" & vbLf, ris)
         Assert.Contains("DA  - 2021-03-05", ris)
         Assert.Contains("TI  - Title here" & vbLf & "T2  - Journal Name" & vbLf & "PY  - 2021" & vbLf & "DO  - https://doi.org/10.1/abc", ris)
+        Assert.Contains("TI  - Bare title" & vbLf & "T2  - Bare Journal" & vbLf & "PY  - 2022" & vbLf & "DO  - doi.org/10.2/xyz", ris)
     End Sub
 
     <Fact>
@@ -158,10 +160,11 @@ Public Class ExternalJobsTests
     <Fact>
     Public Sub Zotero6_PageAndYearRules()
         Host.OpenDoc("<p>x</p>")
-        Dim ris = RisOf("Lee K. Book[M]. Beijing: Pub, 2010: 5-9+12." & vbLf & "Wu T. Thesis[D]. Wuhan: 2012 University." & vbLf & "Ma Q. Paper[J]. Acta, 2019: 77.")
+        Dim ris = RisOf("Lee K. Book[M]. Beijing: Pub, 2010: 5-9+12." & vbLf & "Wu T. Thesis[D]. Wuhan: 2012 University." & vbLf & "Ma Q. Paper[J]. Acta, 2019: 77." & vbLf & "孙七. 题目二[J]. 期刊名, 2018, 12(4)：33-40.")
         Assert.Contains("PY  - 2010" & vbLf & "PB  - Pub" & vbLf & "CY  - Beijing" & vbLf & "SP  - 5" & vbLf & "EP  - 9+12" & vbLf, ris)
         Assert.Contains("TI  - Thesis" & vbLf & "PY  - 2012" & vbLf & "PB  - University" & vbLf & "CY  - Wuhan" & vbLf, ris)
         Assert.Contains("PY  - 2019" & vbLf & "SP  - 77" & vbLf & "ER  - ", ris)
+        Assert.Contains("T2  - 期刊名" & vbLf & "PY  - 2018" & vbLf & "VL  - 12" & vbLf & "IS  - 4" & vbLf & "SP  - 33" & vbLf & "EP  - 40" & vbLf, ris)
     End Sub
 
     <Fact>

@@ -118,6 +118,8 @@ Public Module Ranges
     ''' <summary>The n-th occurrence of a text in the active document.</summary>
     Public Function RangeOf(text As String, Optional occurrence As Integer = 1) As Word.Range
         Dim r As Word.Range = WordHost.AddInHost.App.ActiveDocument.Range(0, 0)
+        r.Find.MatchWildcards = False
+        r.Find.MatchWholeWord = False
         For i As Integer = 1 To occurrence
             If i > 1 Then r.Collapse(Word.WdCollapseDirection.wdCollapseEnd)
             Assert.True(r.Find.Execute(FindText:=text), "not found: " & text)

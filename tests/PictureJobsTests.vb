@@ -65,24 +65,24 @@ Public Class CaptionJobsTests
         Dim doc = Host.OpenDoc("<p>示意图</p><p>下一段</p><p>末段</p>")
         Host.SelectText("示意")
         Host.Click("tizhu1")
-        Assert.Equal("图示意图|图名下一段|末段|", Paragraphs(doc))
+        Assert.Equal("图示意图图名|下一段|末段|", Paragraphs(doc))
         Assert.Equal(Word.WdParagraphAlignment.wdAlignParagraphCenter, doc.Paragraphs(1).Range.ParagraphFormat.Alignment)
         Assert.Equal(Word.WdParagraphAlignment.wdAlignParagraphLeft, doc.Paragraphs(3).Range.ParagraphFormat.Alignment)
         Host.SelectText("末段")
         Host.Click("tizhu1")
-        Assert.Equal("图示意图|图名下一段|图末段图名|", Paragraphs(doc))
+        Assert.Equal("图示意图图名|下一段|图末段图名|", Paragraphs(doc))
     End Sub
 
     <Theory>
-    <InlineData("tizhu2", "FigR esults|FigNext|")>
-    <InlineData("tizhu3", "表Results|表名Next|")>
-    <InlineData("tizhu4", "TableResults|TableNext|")>
-    <InlineData("tizhu5", "()Results|公式Next|")>
-    <InlineData("tizhu21", "图Results|图名Next|")>
-    <InlineData("tizhu22", "FigR esults|FigNext|")>
-    <InlineData("tizhu23", "表Results|表名Next|")>
-    <InlineData("tizhu24", "TableResults|TableNext|")>
-    <InlineData("tizhu25", "(R)esults|公式Next|")>
+    <InlineData("tizhu2", "Fig ResultsFig|Next|")>
+    <InlineData("tizhu3", "表Results表名|Next|")>
+    <InlineData("tizhu4", "TableResultsTable|Next|")>
+    <InlineData("tizhu5", "()Results公式|Next|")>
+    <InlineData("tizhu21", "图Results图名|Next|")>
+    <InlineData("tizhu22", "Fig ResultsFig|Next|")>
+    <InlineData("tizhu23", "表Results表名|Next|")>
+    <InlineData("tizhu24", "TableResultsTable|Next|")>
+    <InlineData("tizhu25", "(R)esults公式|Next|")>
     Public Sub CaptionButtons_WriteTheirTexts(id As String, expected As String)
         Dim doc = Host.OpenDoc("<p>Results</p><p>Next</p>")
         doc.Range(0, 0).Select()

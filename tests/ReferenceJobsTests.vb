@@ -11,7 +11,7 @@ Public Class BookmarkJobsTests
         Assert.Equal("重要结论", bm.Range.Text)
         Host.SelectText("结论在")
         Host.Click("book2")
-        Assert.Equal(bm.Name & vbCrLf, EZFormat.Module2_book.bookmarkName)
+        Assert.Equal(bm.Name, EZFormat.Module2_book.bookmarkName)
         Dim cursor = RangeOf("引用处：")
         cursor.Collapse(Word.WdCollapseDirection.wdCollapseEnd)
         cursor.Select()
@@ -100,6 +100,18 @@ Public Class FieldJobsTests
         Assert.Equal({"REF _Ref1 \h", "REF _Ref2 \h", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":2}",
                       "REF _Ref1 \h \* MERGEFORMAT", "REF _Ref2 \h \* MERGEFORMAT", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":2}"}, codes)
         Assert.Equal("见图 1和表 2(Smith, 2020)(Li and Wang, 2019)。又见 图 1和 表 2，另见图 12 (Smith, 2020)(Li and Wang, 2019)。", doc.Paragraphs(1).Range.Text.TrimEnd(ChrW(13)))
+    End Sub
+
+    <Fact>
+    Public Sub Refresh2_TwoCitationsShowingTheSameText_StayAsTheyAre()
+        Dim doc = Host.OpenDoc(
+            "<p><field code="" ADDIN ZOTERO_ITEM CSL_CITATION {&quot;id&quot;:1} "">(Smith, 2020)</field>和" &
+            "<field code="" ADDIN ZOTERO_ITEM CSL_CITATION {&quot;id&quot;:3} "">(Smith, 2020)</field></p>")
+        doc.Paragraphs(1).Range.Select()
+        Host.Click("refresh2")
+        Assert.Equal({"ADDIN ZOTERO_ITEM CSL_CITATION {""id"":1}", "ADDIN ZOTERO_ITEM CSL_CITATION {""id"":3}"},
+                     doc.Fields.Cast(Of Word.Field)().Select(Function(f) f.Code.Text.Trim()))
+        Assert.Equal("(Smith, 2020)和(Smith, 2020)" & vbCr, Host.Text())
     End Sub
 
     <Fact>

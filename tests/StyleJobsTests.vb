@@ -49,7 +49,7 @@ Public Class StyleJobsTests
         Dim seen = Host.Click("OneSuper")
         Assert.Equal({"标题 1:绪论", "标题 2:研究背景", "标题 3:研究内容", "标题 4:细节",
                       "正文更新:正文段落，见新结果。", "图件:" & ChrW(1) & ChrW(1), "图名:图1 结果示意", "表名:表1 数据表",
-                      "表格:名称", "表格:数值", "正文更新:损失函数定义为" & ChrW(1) & "，其中", "公式:()" & vbTab & ChrW(1) & vbTab, "图名:公式图2 第二幅图", "正文更新:新结果"}, Lines(doc))
+                      "表格:名称", "表格:数值", "正文更新:损失函数定义为" & ChrW(1) & "，其中", "公式:()" & vbTab & ChrW(1) & vbTab & "公式", "图名:图2 第二幅图", "正文更新:新结果"}, Lines(doc))
         Assert.Equal(Microsoft.Office.Core.MsoShapeType.msoEmbeddedOLEObject, doc.Shapes.Cast(Of Word.Shape)().Single().Type)
         Assert.Contains("SEQ 图 \* ARABIC", doc.Fields(2).Code.Text)
         Assert.Contains("SEQ 表 \* ARABIC", doc.Fields(3).Code.Text)
@@ -98,7 +98,9 @@ Public Class StyleJobsTests
     <InlineData("（2.1）问题", "问题")>
     <InlineData("3）问题", "问题")>
     <InlineData("2.1.3. 实验", "实验")>
-    <InlineData("概述 研究背景", "研究背景")>
+    <InlineData("一、 研究背景", "研究背景")>
+    <InlineData("研究 背景", "研究 背景")>
+    <InlineData("2020年工作总结", "2020年工作总结")>
     <InlineData(" 前导空格", " 前导空格")>
     <InlineData("无编号标题", "无编号标题")>
     Public Sub HeadingNumbers_AreRemoved_WithSpaceFallback(heading As String, expected As String)

@@ -106,8 +106,19 @@ Public Class TextJobsTests
     Public Sub Txt5_FullWidthPunctuationAndNoSpaces_InSelectionOnly()
         Dim doc = Host.OpenDoc("<p>a, b: c; d? e! (f) {g}</p><p>keep, this</p>")
         Host.SelectText("a, b: c; d? e! (f) {g}")
+        doc.Content.Find.MatchWildcards = True
         Host.Click("txt5")
         Assert.Equal("a，b：c；d？e！（f）｛g｝" & vbCr & "keep, this" & vbCr, Host.Text())
+    End Sub
+
+    <Fact>
+    Public Sub DeleteKeywordParagraphs_OnlyInsideTheSelection()
+        Dim doc = Host.OpenDoc("<p>删 一</p><p>删 二</p><p>留</p><p>删 三</p>")
+        doc.Range(0, 8).Select()
+        Using New DialogWatcher With {.Input = "删"}
+            EZFormat.Module5_txt.删除关键字所在段落()
+        End Using
+        Assert.Equal("留" & vbCr & "删 三" & vbCr, Host.Text())
     End Sub
 
     <Fact>

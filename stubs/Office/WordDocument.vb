@@ -451,6 +451,10 @@ Namespace Microsoft.Office.Interop.Word
             Return New Range(Doc, _start, _end)
         End Function
 
+        Public Function InRange(Range As Range) As Boolean
+            Return Range.Doc Is Doc AndAlso _start >= Range._start AndAlso _end <= Range._end
+        End Function
+
         Public Sub InsertBefore(Text As String)
             Doc.InsertText(_start, If(Text, ""), Me)
         End Sub
@@ -622,9 +626,33 @@ Namespace Microsoft.Office.Interop.Word
         Public Property Forward As Boolean = True
         Public Property Wrap As WdFindWrap = WdFindWrap.wdFindStop
         Public Property Format As Boolean
+        ' Word keeps one set of match options (its Find and Replace dialog's): a find that sets
+        ' none of them runs with those the last one set.
+        Private Shared _matchCase, _matchWholeWord, _matchWildcards As Boolean
         Public Property MatchCase As Boolean
+            Get
+                Return _matchCase
+            End Get
+            Set(value As Boolean)
+                _matchCase = value
+            End Set
+        End Property
         Public Property MatchWholeWord As Boolean
+            Get
+                Return _matchWholeWord
+            End Get
+            Set(value As Boolean)
+                _matchWholeWord = value
+            End Set
+        End Property
         Public Property MatchWildcards As Boolean
+            Get
+                Return _matchWildcards
+            End Get
+            Set(value As Boolean)
+                _matchWildcards = value
+            End Set
+        End Property
         Public Property MatchSoundsLike As Boolean
         Public Property MatchAllWordForms As Boolean
 

@@ -145,6 +145,9 @@ Public Module AddInHost
             doc.Range(s, e).Select()
         Else
             Dim r As Word.Range = doc.Range(0, 0)
+            ' The text is found as typed, whatever options the last find left.
+            r.Find.MatchWildcards = False
+            r.Find.MatchWholeWord = False
             If Not r.Find.Execute(FindText:=spec) Then Throw New ArgumentException("not found: " & spec)
             r.Select()
         End If
