@@ -192,8 +192,10 @@ Public Module Module9_FigTable
 
                     If flag Then
                         ' Text already inside a field result, including the REF fields used as the
-                        ' map, is not replaced again.
-                        If Not IsInAnyField(matchStart, fStarts, fEnds, fieldsInUpdate) Then
+                        ' map, is not replaced again, nor is the bookmarked text (a caption) that
+                        ' the new field would show.
+                        If Not IsInAnyField(matchStart, fStarts, fEnds, fieldsInUpdate) AndAlso
+                           Not (doc.Bookmarks.Exists(CStr(info(0))) AndAlso subRange.InRange(doc.Bookmarks(CStr(info(0))).Range)) Then
                             If allPos >= allPosCap Then
                                 allPosCap *= 2
                                 ReDim Preserve allPosStart(allPosCap - 1)

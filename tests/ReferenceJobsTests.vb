@@ -115,6 +115,18 @@ Public Class FieldJobsTests
     End Sub
 
     <Fact>
+    Public Sub Refresh2_WholeDocument_KeepsTheBookmarkedTextTheReferencesShow()
+        Dim doc = Host.OpenDoc(
+            "<p><bookmark name=""_Ref1"">图 <field code="" SEQ 图 \* ARABIC "">1</field></bookmark> 结果</p>" &
+            "<p><bookmark name=""BM_1"">重要结论</bookmark>如图1所示，见<field code="" REF _Ref1 \h "">图 1</field>和<field code="" REF BM_1 "">重要结论</field>。</p>")
+        doc.Range(0, 0).Select()
+        Host.Click("refresh2")
+        Assert.Equal({"SEQ 图 \* ARABIC", "REF _Ref1 \h \* MERGEFORMAT", "REF _Ref1 \h", "REF BM_1"},
+                     doc.Fields.Cast(Of Word.Field)().Select(Function(f) f.Code.Text.Trim()))
+        Assert.Equal("图 1 结果" & vbCr & "重要结论如 图 1所示，见图 1和重要结论。" & vbCr, Host.Text())
+    End Sub
+
+    <Fact>
     Public Sub Refresh2_WithoutReferenceFields_Reports()
         Dim doc = Host.OpenDoc("<p>图1 and (Smith, 2020)</p>")
         Host.SelectText("all")

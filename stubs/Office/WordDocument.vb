@@ -1013,6 +1013,11 @@ Namespace Microsoft.Office.Interop.Word
         Public Function Exists(Name As String) As Boolean
             Return _doc.BookmarkList.Any(Function(b) String.Equals(b.Name, Name, StringComparison.OrdinalIgnoreCase))
         End Function
+        Default Public ReadOnly Property Item(Index As Object) As Bookmark
+            Get
+                Return _doc.BookmarkList.First(Function(b) String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+            End Get
+        End Property
         Public Function Add(Name As String, Optional Range As Object = Nothing) As Bookmark
             Dim r As Range = If(TryCast(Range, Range), _doc.Selection)
             _doc.BookmarkList.RemoveAll(Function(b) String.Equals(b.Name, Name, StringComparison.OrdinalIgnoreCase))

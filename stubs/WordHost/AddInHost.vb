@@ -145,10 +145,14 @@ Public Module AddInHost
             doc.Range(s, e).Select()
         Else
             Dim r As Word.Range = doc.Range(0, 0)
-            ' The text is found as typed, whatever options the last find left.
+            ' The text is found as typed; Word's find options are left as the last find set them.
+            Dim wildcards As Boolean = r.Find.MatchWildcards, wholeWord As Boolean = r.Find.MatchWholeWord
             r.Find.MatchWildcards = False
             r.Find.MatchWholeWord = False
-            If Not r.Find.Execute(FindText:=spec) Then Throw New ArgumentException("not found: " & spec)
+            Dim found As Boolean = r.Find.Execute(FindText:=spec)
+            r.Find.MatchWildcards = wildcards
+            r.Find.MatchWholeWord = wholeWord
+            If Not found Then Throw New ArgumentException("not found: " & spec)
             r.Select()
         End If
     End Sub
