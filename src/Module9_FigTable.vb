@@ -133,6 +133,8 @@ Public Module Module9_FigTable
                 Dim displayText As String = grandIds(searchText)
                 If Not displayToInfo.ContainsKey(displayText) Then Continue For
                 Dim info As Object() = CType(displayToInfo(displayText), Object())
+                ' The text the candidate's bookmark holds (a caption) is what the new fields show.
+                Dim shownRange As Range = If(doc.Bookmarks.Exists(CStr(info(0))), doc.Bookmarks(CStr(info(0))).Range, Nothing)
 
                 Dim searchStart As Integer = targetSearcher.Start
                 While True
@@ -195,7 +197,7 @@ Public Module Module9_FigTable
                         ' map, is not replaced again, nor is the bookmarked text (a caption) that
                         ' the new field would show.
                         If Not IsInAnyField(matchStart, fStarts, fEnds, fieldsInUpdate) AndAlso
-                           Not (doc.Bookmarks.Exists(CStr(info(0))) AndAlso subRange.InRange(doc.Bookmarks(CStr(info(0))).Range)) Then
+                           Not (shownRange IsNot Nothing AndAlso subRange.InRange(shownRange)) Then
                             If allPos >= allPosCap Then
                                 allPosCap *= 2
                                 ReDim Preserve allPosStart(allPosCap - 1)
