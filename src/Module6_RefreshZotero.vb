@@ -43,7 +43,7 @@ Public Module Module6_RefreshZotero
                         ' compared untrimmed, so it must equal this trimmed form exactly.
                         Dim resultText As String = fld.Result.Text.Trim(" "c)
                         ' 取域代码起止扩展1个字符的“域前二十码”
-                        Dim headRange As Word.Range = DirectCast(doc, Word._Document).Range(fld.Code.Start - 1, fld.Result.End + 1)
+                        Dim headRange As Word.Range = doc.Range(fld.Code.Start - 1, fld.Result.End + 1)
                         allHeadRanges.Add(headRange)
                         ' When two fields show the same text, the first one found supplies the
                         ' copy.
@@ -118,13 +118,13 @@ Public Module Module6_RefreshZotero
                     ' 记录插入起点
                     Dim insertStart As Integer = parenRangeToDelete.Start
 
-                    Dim preceededBySpace As Boolean = False
+                    Dim precededBySpace As Boolean = False
                     Dim charBefore As Word.Range = Nothing
                     If parenRangeToDelete.Start > 1 Then
                         Try
                             charBefore = doc.Range(parenRangeToDelete.Start - 1, parenRangeToDelete.Start)
                             If charBefore.Text = " " Then
-                                preceededBySpace = True
+                                precededBySpace = True
                             End If
                         Catch
                         End Try
@@ -137,8 +137,7 @@ Public Module Module6_RefreshZotero
                     parenRangeToDelete.Delete()
 
                     ' 在插入起点放一个折叠范围，粘贴
-                    Dim pasteRange As Word.Range = doc.Range(insertStart, insertStart)
-                    Dim pastedRange As Word.Range = pasteRange
+                    Dim pastedRange As Word.Range = doc.Range(insertStart, insertStart)
                     ' Pastes from the system clipboard, so the Copy above replaces whatever the
                     ' user had there.
                     pastedRange.Paste()

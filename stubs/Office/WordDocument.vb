@@ -35,10 +35,6 @@ Namespace Microsoft.Office.Interop.Word
         Public [End] As Integer
     End Structure
 
-    Public Interface _Document
-        Function Range(Optional Start As Object = Nothing, Optional [End] As Object = Nothing) As Range
-    End Interface
-
     Public Class Application
         Private ReadOnly _documents As New List(Of Document)
         Public Property ScreenUpdating As Boolean = True
@@ -85,8 +81,6 @@ Namespace Microsoft.Office.Interop.Word
     End Class
 
     Public Class Document
-        Implements _Document
-
         Friend Const FieldBegin As Char = ChrW(19)
         Friend Const FieldSep As Char = ChrW(20)
         Friend Const FieldEnd As Char = ChrW(21)
@@ -124,7 +118,7 @@ Namespace Microsoft.Office.Interop.Word
             End Get
         End Property
 
-        Public Function Range(Optional Start As Object = Nothing, Optional [End] As Object = Nothing) As Range Implements _Document.Range
+        Public Function Range(Optional Start As Object = Nothing, Optional [End] As Object = Nothing) As Range
             Dim s As Integer = If(Start Is Nothing, 0, CInt(Start))
             Dim e As Integer = If([End] Is Nothing, Chars.Count, CInt([End]))
             Return New Range(Me, s, e)
