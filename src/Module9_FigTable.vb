@@ -64,73 +64,73 @@ Public Module Module9_FigTable
             ' 先收集所有域的结果区间（用于后续跳过域内文本）
             Dim fStarts() As Integer = New Integer() {}
             Dim fEnds() As Integer = New Integer() {}
-            Dim fieldsInUpdate As Integer = 0
+            Dim fieldRangeCount As Integer = 0
             If fieldCount > 0 Then
                 ReDim fStarts(fieldCount - 1)
                 ReDim fEnds(fieldCount - 1)
 
-                ' Fields whose Result throws are skipped, so only the first fieldsInUpdate entries
+                ' Fields whose Result throws are skipped, so only the first fieldRangeCount entries
                 ' are valid. That count, not the array length, is what gets passed to
                 ' IsInAnyField.
                 For Each fld As Field In doc.Fields
                     Try
                         Dim s As Integer = fld.Result.Start
                         Dim e As Integer = fld.Result.End
-                        fStarts(fieldsInUpdate) = s
-                        fEnds(fieldsInUpdate) = e
-                        fieldsInUpdate += 1
+                        fStarts(fieldRangeCount) = s
+                        fEnds(fieldRangeCount) = e
+                        fieldRangeCount += 1
                     Catch
                     End Try
                 Next
 
-                If fieldsInUpdate > 1 Then
-                    Array.Resize(fStarts, fieldsInUpdate)
-                    Array.Resize(fEnds, fieldsInUpdate)
+                If fieldRangeCount > 1 Then
+                    Array.Resize(fStarts, fieldRangeCount)
+                    Array.Resize(fEnds, fieldRangeCount)
                     ' IsInAnyField does a binary search, so the starts must be ascending with each
                     ' end moved alongside its start.
-                    QSortPairs(fStarts, fEnds, 0, fieldsInUpdate - 1)
+                    QSortPairs(fStarts, fEnds, 0, fieldRangeCount - 1)
                 End If
             End If
 
             ' 构建显示文本候选集合（含去掉空格后的形式）
-            Dim grandIds As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            Dim displayKeyBySearchText As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
             For Each key As String In displayToInfo.Keys
-                If Not grandIds.ContainsKey(key) Then grandIds.Add(key, key)
+                If Not displayKeyBySearchText.ContainsKey(key) Then displayKeyBySearchText.Add(key, key)
 
                 ' Also matches text typed without spaces, e.g. "Figure1" maps back to the key
                 ' "Figure 1". When the key has no spaces, the second Add is skipped.
                 Dim stripped As String = key.Replace(" ", "")
-                If Not grandIds.ContainsKey(stripped) Then grandIds.Add(stripped, key)
+                If Not displayKeyBySearchText.ContainsKey(stripped) Then displayKeyBySearchText.Add(stripped, key)
             Next
 
             ' Indexable copy of the candidate keys, in dictionary enumeration order.
-            Dim grandIds_sorted(grandIds.Count - 1) As String
-            Dim grSinx As Integer = 0
-            For Each qqa As String In grandIds.Keys
-                grandIds_sorted(grSinx) = qqa
-                grSinx += 1
+            Dim searchTexts(displayKeyBySearchText.Count - 1) As String
+            Dim textIndex As Integer = 0
+            For Each text As String In displayKeyBySearchText.Keys
+                searchTexts(textIndex) = text
+                textIndex += 1
             Next
 
             ' 3. 收集所有待替换文本的精确位置（批量操作前先记录）
-            Dim allPos As Integer = 0
-            Dim allPosCap As Integer = 1024
+            Dim allPosCount As Integer = 0
+            Dim allPosCapacity As Integer = 1024
             ' Initial capacity, doubled on demand, e.g. the 1025th match grows all four arrays to
             ' 2048.
-            Dim allPosStart(allPosCap - 1) As Integer
-            Dim allPosEnd(allPosCap - 1) As Integer
-            Dim allPosBm(allPosCap - 1) As String
-            Dim allPosHasH(allPosCap - 1) As Boolean
+            Dim allPosStart(allPosCapacity - 1) As Integer
+            Dim allPosEnd(allPosCapacity - 1) As Integer
+            Dim allPosBm(allPosCapacity - 1) As String
+            Dim allPosHasH(allPosCapacity - 1) As Boolean
 
             ' 在目标区域内搜索，避免与已有域重叠
             Dim targetSearcher As Range = doc.Range(targetRange.Start, targetRange.End)
             ' 缓存目标区域的结束位置
-            Dim docEnd As Integer = targetSearcher.End
+            Dim targetEnd As Integer = targetSearcher.End
 
-            For sinx As Integer = 0 To grandIds.Count - 1
-                Dim searchText As String = grandIds_sorted(sinx)
+            For i As Integer = 0 To displayKeyBySearchText.Count - 1
+                Dim searchText As String = searchTexts(i)
                 If String.IsNullOrEmpty(searchText) Then Continue For
-                Dim displayText As String = grandIds(searchText)
+                Dim displayText As String = displayKeyBySearchText(searchText)
                 If Not displayToInfo.ContainsKey(displayText) Then Continue For
                 Dim info As Object() = CType(displayToInfo(displayText), Object())
                 ' The text the candidate's bookmark holds (a caption) is what the new fields show.
@@ -138,8 +138,8 @@ Public Module Module9_FigTable
 
                 Dim searchStart As Integer = targetSearcher.Start
                 While True
-                    If searchStart >= docEnd Then Exit While
-                    Dim subRange As Range = doc.Range(searchStart, docEnd)
+                    If searchStart >= targetEnd Then Exit While
+                    Dim subRange As Range = doc.Range(searchStart, targetEnd)
                     With subRange.Find
                         .ClearFormatting()
                         .Text = searchText
@@ -161,8 +161,8 @@ Public Module Module9_FigTable
                         Continue While
                     End If
 
-                    ' ---- t6_4 式前置修复逻辑 ----
-                    Dim flag As Boolean = True
+                    ' ---- 前置修复逻辑 ----
+                    Dim acceptMatch As Boolean = True
                     ' Rejects a match ending in a digit when the next character is also a digit,
                     ' so "Figure 1" is not replaced inside "Figure 12".
                     If matchEnd < doc.Content.End Then
@@ -174,7 +174,7 @@ Public Module Module9_FigTable
                                 Dim lastChar As String = searchText.Substring(searchText.Length - 1, 1)
                                 Dim lastCode As Integer = Asc(lastChar)
                                 If lastCode >= Asc("0") AndAlso lastCode <= Asc("9") Then
-                                    flag = False
+                                    acceptMatch = False
                                 End If
                             End If
                         End If
@@ -192,24 +192,24 @@ Public Module Module9_FigTable
                     End If
                     ' ---- 前置修复逻辑结束 ----
 
-                    If flag Then
+                    If acceptMatch Then
                         ' Text already inside a field result, including the REF fields used as the
                         ' map, is not replaced again, nor is the bookmarked text (a caption) that
                         ' the new field would show.
-                        If Not IsInAnyField(matchStart, fStarts, fEnds, fieldsInUpdate) AndAlso
+                        If Not IsInAnyField(matchStart, fStarts, fEnds, fieldRangeCount) AndAlso
                            Not (shownRange IsNot Nothing AndAlso subRange.InRange(shownRange)) Then
-                            If allPos >= allPosCap Then
-                                allPosCap *= 2
-                                ReDim Preserve allPosStart(allPosCap - 1)
-                                ReDim Preserve allPosEnd(allPosCap - 1)
-                                ReDim Preserve allPosBm(allPosCap - 1)
-                                ReDim Preserve allPosHasH(allPosCap - 1)
+                            If allPosCount >= allPosCapacity Then
+                                allPosCapacity *= 2
+                                ReDim Preserve allPosStart(allPosCapacity - 1)
+                                ReDim Preserve allPosEnd(allPosCapacity - 1)
+                                ReDim Preserve allPosBm(allPosCapacity - 1)
+                                ReDim Preserve allPosHasH(allPosCapacity - 1)
                             End If
-                            allPosStart(allPos) = matchStart
-                            allPosEnd(allPos) = matchEnd
-                            allPosBm(allPos) = CStr(info(0))
-                            allPosHasH(allPos) = CBool(info(1))
-                            allPos += 1
+                            allPosStart(allPosCount) = matchStart
+                            allPosEnd(allPosCount) = matchEnd
+                            allPosBm(allPosCount) = CStr(info(0))
+                            allPosHasH(allPosCount) = CBool(info(1))
+                            allPosCount += 1
                         End If
                     End If
                     ' The search resumes after the match, so matches of the same candidate never
@@ -219,25 +219,25 @@ Public Module Module9_FigTable
             Next
 
             ' ========== 第二阶段：从后往前统一替换（下标不会失效）==========
-            If allPos = 0 Then
+            If allPosCount = 0 Then
                 MessageBox.Show("在目标区域中未找到可替换的纯文本引用。", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
 
             ' 按 matchStart 排序
-            Dim posIdx(allPos - 1) As Integer
-            For sinx As Integer = 0 To allPos - 1 : posIdx(sinx) = sinx : Next
+            Dim posIdx(allPosCount - 1) As Integer
+            For i As Integer = 0 To allPosCount - 1 : posIdx(i) = i : Next
             ' Only the index array is reordered. The four position arrays stay in the order the
             ' matches were found.
-            QSortIdx(allPosStart, posIdx, 0, allPos - 1)
+            QSortIdx(allPosStart, posIdx, 0, allPosCount - 1)
 
             ' 从后往前利用排序后的下标进行处理
             Dim replacedCount As Integer = 0
             Dim curStart As Integer = -1
             ' Working from the highest start down keeps every recorded position below the edit
             ' point valid after each deletion and insertion.
-            For sinx As Integer = allPos - 1 To 0 Step -1
-                Dim px As Integer = posIdx(sinx)
+            For i As Integer = allPosCount - 1 To 0 Step -1
+                Dim px As Integer = posIdx(i)
                 Dim matchStart As Integer = allPosStart(px)
                 Dim matchEnd As Integer = allPosEnd(px)
 
@@ -264,10 +264,10 @@ Public Module Module9_FigTable
                 If matchStart > doc.Content.Start Then
                     Dim prevRange As Range = doc.Range(matchStart - 1, matchStart)
                     Dim prevChar As String = prevRange.Text
-                    Dim exc As String = "([{（【《〈"
+                    Dim openingBrackets As String = "([{（【《〈"
                     ' No space is added after an existing space, non-breaking space, tab or
                     ' opening bracket, e.g. "（" stays directly before the field.
-                    If prevChar <> " " AndAlso prevChar <> ChrW(160) AndAlso prevChar <> vbTab AndAlso Not exc.Contains(prevChar) Then
+                    If prevChar <> " " AndAlso prevChar <> ChrW(160) AndAlso prevChar <> vbTab AndAlso Not openingBrackets.Contains(prevChar) Then
                         needPadding = True
                     End If
                 End If
