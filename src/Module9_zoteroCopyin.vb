@@ -314,12 +314,12 @@ Module Module9_zoteroCopyin
             Dim ep As String = ""
 
             ' 完整版: "会议名. 地点: 出版单位, 年: 起止页"
-            Dim idx_comma As Integer = meetingInfo.IndexOf(". ")
+            Dim idx_dot As Integer = meetingInfo.IndexOf(". ")
             ' Full form: the conference name runs up to the first ". ". The rest goes to
             ' ParsePubInfo. Example: "Proc X. Beijing: Pub, 2019: 10-20" gives the name "Proc X".
-            If idx_comma > 0 Then
-                conferenceName = meetingInfo.Substring(0, idx_comma).Trim()
-                Dim pub_info As String = meetingInfo.Substring(idx_comma + 2).Trim()
+            If idx_dot > 0 Then
+                conferenceName = meetingInfo.Substring(0, idx_dot).Trim()
+                Dim pub_info As String = meetingInfo.Substring(idx_dot + 2).Trim()
                 ParsePubInfo(pub_info, place, publisher, year, sp, ep)
             Else
                 ' 简单版: "会议名, 年: 起止页"
@@ -436,45 +436,45 @@ Module Module9_zoteroCopyin
             Dim bookAuthors As String = ""
             ' Text before "[M]" in the second segment holds the book's authors and title. Text
             ' after it is the publication info. Example: "Li W. Book[M]. Beijing: Pub, 2010: 5-9."
-            ' gives pubPart "Li W. Book", and bookPart becomes "Beijing: Pub, 2010: 5-9." once the
+            ' gives bookPart "Li W. Book", and pubPart becomes "Beijing: Pub, 2010: 5-9." once the
             ' leading dot is removed.
             Dim idx_M As Integer = sTail.IndexOf("[M]")
-            Dim pubPart As String
             Dim bookPart As String
+            Dim pubPart As String
             If idx_M >= 0 Then
-                pubPart = sTail.Substring(0, idx_M).Trim()
-                bookPart = sTail.Substring(idx_M + 3).Trim()
+                bookPart = sTail.Substring(0, idx_M).Trim()
+                pubPart = sTail.Substring(idx_M + 3).Trim()
             Else
                 '  兜底: "专著名. 地点..."
                 Dim dot As Integer = sTail.IndexOf(". ")
                 If dot > 0 Then
-                    pubPart = sTail.Substring(0, dot).Trim()
-                    bookPart = sTail.Substring(dot + 2).Trim()
+                    bookPart = sTail.Substring(0, dot).Trim()
+                    pubPart = sTail.Substring(dot + 2).Trim()
                 Else
-                    pubPart = sTail
-                    bookPart = ""
+                    bookPart = sTail
+                    pubPart = ""
                 End If
             End If
 
-            ' 拆 pubPart -> 作者 + title
-            Dim idx_pub_dot As Integer = pubPart.IndexOf(". ")
+            ' 拆 bookPart -> 作者 + title
+            Dim idx_book_dot As Integer = bookPart.IndexOf(". ")
             ' "Li W. Book" gives bookAuthors "Li W" and bookTitle "Book". Without ". ", everything
             ' is taken as the title and no A2 lines are written.
-            If idx_pub_dot > 0 Then
-                bookAuthors = pubPart.Substring(0, idx_pub_dot).Trim()
-                bookTitle = pubPart.Substring(idx_pub_dot + 2).Trim()
+            If idx_book_dot > 0 Then
+                bookAuthors = bookPart.Substring(0, idx_book_dot).Trim()
+                bookTitle = bookPart.Substring(idx_book_dot + 2).Trim()
             Else
-                bookTitle = pubPart
+                bookTitle = bookPart
             End If
 
-            If bookPart.Length > 0 AndAlso bookPart(0) = "."c Then bookPart = bookPart.Substring(1).Trim()
+            If pubPart.Length > 0 AndAlso pubPart(0) = "."c Then pubPart = pubPart.Substring(1).Trim()
 
             Dim place As String = ""
             Dim publisher As String = ""
             Dim year As String = ""
             Dim sp As String = ""
             Dim ep As String = ""
-            ParsePubInfo(bookPart, place, publisher, year, sp, ep)
+            ParsePubInfo(pubPart, place, publisher, year, sp, ep)
 
             Dim sbr As New StringBuilder()
             sbr.AppendLine("TY  - CHAP")
