@@ -22,7 +22,7 @@ Module Module5_Font
             MessageBox.Show("设置字体失败：" & ex.Message, "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
-    Public Sub Font宋体和Romam()
+    Public Sub Font宋体和Roman()
         Try
             With Globals.ThisAddIn.Application.Selection.Font
                 ' NameAscii touches only Latin characters and NameFarEast only East Asian ones, so

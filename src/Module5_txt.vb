@@ -71,7 +71,7 @@ Public Module Module5_txt
             ' 遍历文档中的所有域
             For i As Integer = 1 To doc.Fields.Count
                 Try
-                    Dim field As field = doc.Fields(i)
+                    Dim field As Field = doc.Fields(i)
                     Dim fieldCode As String = field.Code.Text
 
                     ' Field code text begins with a space, so the prefixes include it; Left on a
@@ -112,15 +112,13 @@ Public Module Module5_txt
             ' 遍历选中区域的所有域
             For i As Integer = 1 To rng.Fields.Count
                 Try
-                    Dim field As field = rng.Fields(i)
+                    Dim field As Field = rng.Fields(i)
                     Dim fieldCode As String = field.Code.Text
 
                     If Left(fieldCode, 4) = " REF" OrElse Left(fieldCode, 14) = " ADDIN EN.CITE" OrElse Left(fieldCode, 31) = " ADDIN ZOTERO_ITEM CSL_CITATION" Then
 
                         ' Only the displayed result is coloured, not the field code.
-                        Dim fill As Word.Range = field.Result
-
-                        fill.Select()
+                        field.Result.Select()
 
                         ' 将文本颜色改为蓝色
                         app.Selection.Font.Color = WdColor.wdColorBlue
@@ -143,7 +141,7 @@ Public Module Module5_txt
             ' 遍历文档中的所有域
             For i As Integer = 1 To doc.Fields.Count
                 Try
-                    Dim field As field = doc.Fields(i)
+                    Dim field As Field = doc.Fields(i)
 
                     If Left(field.Code.Text, 31) = " ADDIN ZOTERO_ITEM CSL_CITATION" Then
 
@@ -178,13 +176,11 @@ Public Module Module5_txt
             ' 遍历选中区域的所有域
             For i As Integer = 1 To rng.Fields.Count
                 Try
-                    Dim field As field = rng.Fields(i)
+                    Dim field As Field = rng.Fields(i)
 
                     If Left(field.Code.Text, 31) = " ADDIN ZOTERO_ITEM CSL_CITATION" Then
 
-                        Dim fill As Word.Range = field.Result
-
-                        fill.Select()
+                        field.Result.Select()
 
                         ' 将文本颜色改为蓝色
                         app.Selection.Font.Color = WdColor.wdColorBlue
@@ -199,7 +195,7 @@ Public Module Module5_txt
             ' 错误处理
         End Try
     End Sub
-    Sub MatyType()
+    Sub StartMathType()
 
         Try
             ' 指定文件路径（根据实际路径修改）

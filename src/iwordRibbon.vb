@@ -730,7 +730,7 @@ Public Class iwordRibbon
     End Sub
     'Font3
     Public Sub Font3(control As Office.IRibbonControl)
-        Font宋体和Romam()
+        Font宋体和Roman()
     End Sub
 
     ''' <summary>
