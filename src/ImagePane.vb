@@ -1,4 +1,3 @@
-Imports System.Net.WebClient
 Imports System.Windows.Forms
 
 <System.Runtime.InteropServices.ComVisible(True)>

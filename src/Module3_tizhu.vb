@@ -36,7 +36,7 @@ Module Module3_tizhu
     Private Sub InsertCaptionInternal(ByVal strPre As String, ByVal strSuf As String, ByVal bBefore As Boolean, ByVal strSeq As String, ByVal bSpace As Boolean, ByVal bAlign As Boolean)
         Dim app As Application = Globals.ThisAddIn.Application
         If app.Selection.Paragraphs.Count = 0 Then Exit Sub
-        Dim r As Range, rPre As Range, rSuf As Range, rSeq As Range, rSpace As Range
+        Dim r As Range, rPre As Range, rSuf As Range, rSeq As Range
 
         ' Only the first paragraph of the selection receives a caption.
         r = app.Selection.Paragraphs(1).Range

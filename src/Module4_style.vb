@@ -1,4 +1,3 @@
-Imports VBIDE = Microsoft.Vbe.Interop
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Word
 Imports System.Text.RegularExpressions
@@ -74,7 +73,7 @@ Partial Module Module4_style
         End Try
     End Sub
 
-    '载入我的模板
+    '载入内置模板
     Public Sub 载入内置模板(zhiding As String)
         Dim app As Word.Application = Globals.ThisAddIn.Application
         Dim doc As Word.Document = Nothing

@@ -31,7 +31,7 @@ Public Class iwordRibbon
     ''' <summary>
     ''' Slot 2 goes with LocalImage2, cache key "AdBanner2" and index 2 in SyncFilesFromServer.
     ''' </summary>
-    Private Const AdImageUr2 As String = "https://ads.vendor.example/txt/2.png"
+    Private Const AdImageUrl2 As String = "https://ads.vendor.example/txt/2.png"
     Private Const AdConfigUrl1 As String = "https://ads.vendor.example/txt/1.txt"
     Private Const AdConfigUrl2 As String = "https://ads.vendor.example/txt/2.txt"
     Private Const AdTitleUrl As String = "https://ads.vendor.example/txt/title.txt"
@@ -169,7 +169,7 @@ Public Class iwordRibbon
         ' The downloads run one after another. Each catches its own failure, so one failed URL
         ' does not stop the ones that follow.
         Await DownloadFileToLocalAsync(AdImageUrl, LocalImage1, "AdBanner", 1)
-        Await DownloadFileToLocalAsync(AdImageUr2, LocalImage2, "AdBanner2", 2)
+        Await DownloadFileToLocalAsync(AdImageUrl2, LocalImage2, "AdBanner2", 2)
         Await DownloadTextToLocalAsync(AdConfigUrl1, LocalConfig1, 1)
         Await DownloadTextToLocalAsync(AdConfigUrl2, LocalConfig2, 2)
         Await DownloadTitleToLocalAsync()
@@ -534,7 +534,7 @@ Public Class iwordRibbon
         savetopdf()
     End Sub
     ' ------------------------------------------------------------
-    '5校对检查()函数在 Modules 目录下的 “ Module6_page.vb ” 文件中
+    '5校对检查()函数在 “ Module6_page.vb ” 文件中
     Public Sub other1(control As Office.IRibbonControl)
         校对检查()
     End Sub
