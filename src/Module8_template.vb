@@ -253,20 +253,20 @@ Partial Public Module Module8_template
 
             ' 段前段后为零——公文一般不使用样式段距，而是使用直接段距，
             ' 因此把样式段距压缩到0，且防止使用直接段距时样式也产生段距
-            Dim u As New List(Of String)
+            Dim styleNames As New List(Of String)
             ' This collects every style name the template touches, so the zero-spacing block
             ' reaches all of them in one call to 对样式.
-            u.AddRange(TitleNames)
-            u.AddRange(H1Names)
-            u.AddRange(H2Names)
-            u.AddRange(H3Names)
-            u.AddRange(H4Names)
+            styleNames.AddRange(TitleNames)
+            styleNames.AddRange(H1Names)
+            styleNames.AddRange(H2Names)
+            styleNames.AddRange(H3Names)
+            styleNames.AddRange(H4Names)
             ' This literal list has to be kept in step with the single-name calls above by hand. A
             ' style formatted above but missing here keeps whatever paragraph spacing it already
             ' had.
-            u.AddRange({"正文更新", "正文", "图名", "Fig", "表名", "Table", "表格", "图件", "公式", "书目"})
+            styleNames.AddRange({"正文更新", "正文", "图名", "Fig", "表名", "Table", "表格", "图件", "公式", "书目"})
             对样式(Doc,
-                   u.ToArray,
+                   styleNames.ToArray,
                    Sub(st)
                        With st.ParagraphFormat
                            ' Automatic spacing is switched off first. While it is on, Word picks

@@ -190,10 +190,10 @@ Public Module Module9_Zotero
                 ' So...
                 ' Load a new instance Zotero subprocess, instructing it to communicate the
                 ' intenal IPC instructions back to the original ZotWnd window process
-                Dim zoterou64 As String = "C:\Program Files\Zotero\zotero.exe"
+                Dim zoterox64 As String = "C:\Program Files\Zotero\zotero.exe"
                 Dim zoterox86 As String = "C:\Program Files (x86)\Zotero\zotero.exe"
-                If System.IO.File.Exists(zoterou64) Then
-                    Process.Start(zoterou64, cmdInfo)
+                If System.IO.File.Exists(zoterox64) Then
+                    Process.Start(zoterox64, cmdInfo)
                 ElseIf System.IO.File.Exists(zoterox86) Then
                     Process.Start(zoterox86, cmdInfo)
                 End If
@@ -244,21 +244,21 @@ Public Module Module9_Zotero
         Dim sb As StringBuilder = New StringBuilder(256)
         ' The buffer holds 256 characters and 255 is passed as the limit. A failed call returns 0
         ' and yields an empty name.
-        Dim k As Integer = GetClassName(hWnd, sb, 255)
-        Dim s_temp As String = sb.ToString(0, System.Math.Max(k, 0))
-        Dim ch As Integer
+        Dim length As Integer = GetClassName(hWnd, sb, 255)
+        Dim className As String = sb.ToString(0, System.Math.Max(length, 0))
+        Dim index As Integer
 
         '寻找开头
-        ch = s_temp.IndexOf("Mozilla_zotero_", System.StringComparison.Ordinal)
+        index = className.IndexOf("Mozilla_zotero_", System.StringComparison.Ordinal)
 
         '如果找到开头
-        If ch >= 0 Then
+        If index >= 0 Then
             '寻找消息窗口
-            ch = s_temp.IndexOf("RemoteWindow", System.StringComparison.Ordinal)
+            index = className.IndexOf("RemoteWindow", System.StringComparison.Ordinal)
             ' The class name must contain both "Mozilla_zotero_" and "RemoteWindow". Returning
             ' False stops EnumThreadWindows with ZotWnd set, which ends the loop in
             ' FindZoteroWindow.
-            If ch >= 0 Then
+            If index >= 0 Then
                 '找到窗口，终止枚举
                 ZotWnd = hWnd
                 '返回假以终止枚举
